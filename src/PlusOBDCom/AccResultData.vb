@@ -21,7 +21,7 @@ Public Class AccResultData
     Dim index As Integer = 11
 
     m_AccResultData = New ACC_RESULT_DATA
-    m_StatusBlock = New PlusOBDCom.StatusBlock(InData, index)
+    m_StatusBlock = New StatusBlock(InData, index)
 
     index += (InData(11) + 1)
     Array.Copy(InData, index, m_AccResultArray, 0, 6)

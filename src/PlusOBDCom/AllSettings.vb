@@ -90,7 +90,7 @@ Public Class AllSettings
     m_SettingsData = New SETTINGS_DATA
 
     index = 11
-    m_StatusBlock = New PlusOBDCom.StatusBlock(InData, index)
+    m_StatusBlock = New StatusBlock(InData, index)
 
     index += (InData(11) + 1)
     ' Keeps a copy of the first 12 payload bytes. The parsing below reads InData directly.

@@ -23,7 +23,7 @@ Public Class HalfLinearityData
     m_HalfLinearityData = New HALF_LINEARITY_DATA
 
     index = 11
-    m_StatusBlock = New PlusOBDCom.StatusBlock(InData, index)
+    m_StatusBlock = New StatusBlock(InData, index)
 
     index += (InData(11) + 1)
     ' Requires 6 payload bytes after the status block, or Array.Copy throws.

@@ -28,7 +28,7 @@ Public Class MeasuringConfig
     m_GurrentGasTypeData = New GAS_TYPE_DATA
 
     index = 11
-    m_StatusBlock = New PlusOBDCom.StatusBlock(InData, index)
+    m_StatusBlock = New StatusBlock(InData, index)
 
     index += (InData(11) + 1)
 

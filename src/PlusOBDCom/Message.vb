@@ -112,7 +112,7 @@ Friend Class Message
                 Dim i As Integer = 10
                 ' The command and status block are read only when the source is OPUS400. For other
                 ' sources, byte 10 onward is payload.
-                If m_sourceType = PRODUCT_TYPES.PRODUCT_TYPE_OPUS400 Then
+                If m_sourceType = PlusOBDCom.PRODUCT_TYPES.PRODUCT_TYPE_OPUS400 Then
 
                     ' Läs kommandot (byte 10)
                     m_ocmdCommand = bytInput(i)
@@ -168,7 +168,7 @@ Friend Class Message
             lngIndex = 11
 
             ' Läs statusblocket (från byte 11) om källan är OPUS
-            If m_sourceType = PRODUCT_TYPES.PRODUCT_TYPE_OPUS400 Then
+            If m_sourceType = PlusOBDCom.PRODUCT_TYPES.PRODUCT_TYPE_OPUS400 Then
                 m_bytStatusBlockLength = bytInput(lngIndex)
                 lngIndex += 1
 
@@ -319,7 +319,7 @@ Friend Class Message
         intIndex += 1
 
         ' The status block is written only for OPUS400 sources, matching the parse.
-        If m_sourceType = PRODUCT_TYPES.PRODUCT_TYPE_OPUS400 Then
+        If m_sourceType = PlusOBDCom.PRODUCT_TYPES.PRODUCT_TYPE_OPUS400 Then
             bytMessage(intIndex) = m_bytStatusBlockLength
             intIndex += 1
             Array.Copy(m_bytStatusBlock, 0, bytMessage, intIndex, m_bytStatusBlockLength)
@@ -412,6 +412,12 @@ Friend Class Message
         GET_HC_TEST_RESULT_COMMAND = 7
         START_LEAK_TEST_COMMAND = 8
         GET_LEAK_TEST_RESULT_COMMAND = 9
+        ' Sub-commands of SET_SETUP_PARAM_COMMAND, numbered as SET_SETUP_PARAM_COMMAND below.
+        _SP_LOCK_SETTING = 10
+        _SP_LOCKING_CODE = 11
+        GET_UNLOCK_CODE_COMMAND = 13
+        FLASH_COMMAND = 14
+        TTL_COMMAND = 15
         SETUP_RPM_COMMAND = 16
         SET_HC_LAMBDA_COMMAND = 17
         GET_ERROR_COMMAND = 18
@@ -467,6 +473,14 @@ Friend Class Message
         READ_CLOCK_COMMAND = 249
         SET_CLOCK_COMMAND = 250
         RAM_SETUP_COMMAND = 251
+        ' Module commands, numbered as the device's OBDp commands (Form1.OBDPMessage.OBDPCommands).
+        WRITE_FLASH_COMMAND = 17
+        READ_FLASH_COMMAND = 18
+        SWITCH_SCREEN_BUF_COMMAND = 20
+        ERASE_FLASH_COMMAND = 21
+        READ_LOG_COMMAND = 26
+        GET_MODE_PID_COMMAND = 35
+        READ_DEBUG_COMMAND = 39
 
     End Enum
     Friend Enum SET_SETUP_PARAM_COMMAND

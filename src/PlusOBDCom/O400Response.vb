@@ -202,6 +202,12 @@ Public Class TempTestData
     Inherits TestData
 
     ''' <summary>
+    ''' Index of the next byte to read in a valid frame; it starts after the test type, on the
+    ''' test's time stamp.
+    ''' </summary>
+    Protected m_DataIndex As Integer
+
+    ''' <summary>
     ''' Every position is taken from the frame itself, so InData must hold the whole frame: header,
     ''' status block, validity byte and the two trailing bytes.
     ''' </summary>
@@ -247,6 +253,7 @@ Public Class TempTestData
                 m_TestDataId = InData(RawDataStart) * 256 + InData(RawDataStart + 1)
                 m_TestDataType = CType(InData(RawDataStart + 2), O400TestDataTypes)
                 m_CRCOK = True
+                m_DataIndex = RawDataStart + 3
             Else
                 ' The validity is overwritten, and id and type stay at their defaults, so callers
                 ' must check validity before using them.
@@ -259,6 +266,55 @@ Public Class TempTestData
             m_DataValid = CType(InData(RawDataStart), O400TestDataValidity)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Reads the next big-endian 16-bit word.
+    ''' </summary>
+    Protected Function ReadWord(ByVal InData() As Byte) As Integer
+        ReadWord = InData(m_DataIndex) * 256 + InData(m_DataIndex + 1)
+        m_DataIndex += 2
+    End Function
+
+    ''' <summary>
+    ''' Reads the time stamp: year - 2000, month, day, hour, minute, second.
+    ''' </summary>
+    Protected Sub ReadTimeStamp(ByVal InData() As Byte)
+        m_TestDataDateTime = New DateTime(InData(m_DataIndex) + 2000, InData(m_DataIndex + 1), InData(m_DataIndex + 2), _
+                                          InData(m_DataIndex + 3), InData(m_DataIndex + 4), InData(m_DataIndex + 5))
+        m_DataIndex += 6
+    End Sub
+
+    ''' <summary>
+    ''' Reads one set of gas values in GAS_DATA order, scaled as GasData scales them.
+    ''' </summary>
+    Protected Function ReadGasSet(ByVal InData() As Byte) As GasTestData.GAS_DATA
+        Dim GasSet As New GasTestData.GAS_DATA
+        GasSet.Hexane = CShort(nSigned(ReadWord(InData)))
+        GasSet.Propane = nSigned(ReadWord(InData))
+        GasSet.CO2 = nSigned(ReadWord(InData)) / 100
+        GasSet.CO = nSigned(ReadWord(InData)) / 1000
+        GasSet.O2 = nSigned(ReadWord(InData)) / 100
+        GasSet.NOx = ReadWord(InData)
+        GasSet.Lambda = ReadWord(InData) / 1000
+        GasSet.RPM = ReadWord(InData)
+        GasSet.OilTemperature = nSigned(ReadWord(InData))
+        GasSet.LambdaType = ReadWord(InData)
+        Return GasSet
+    End Function
+
+    ''' <summary>
+    ''' Reads a count byte and that many zero-terminated code page 1252 strings.
+    ''' </summary>
+    Protected Function ReadVehicleData(ByVal InData() As Byte) As String()
+        Dim VehicleData(InData(m_DataIndex) - 1) As String
+        m_DataIndex += 1
+        For i As Integer = 0 To VehicleData.Length - 1
+            Dim intEnd As Integer = Array.IndexOf(InData, CByte(0), m_DataIndex)
+            VehicleData(i) = Encoding.GetEncoding(1252).GetString(InData, m_DataIndex, intEnd - m_DataIndex)
+            m_DataIndex = intEnd + 1
+        Next
+        Return VehicleData
+    End Function
 End Class
 ''' <summary>
 ''' Gas/Diesel & Gas analysis.
@@ -266,7 +322,7 @@ End Class
 ''' </summary>
 ''' <remarks></remarks>
 Public Class GasTestData
-    Inherits TestData
+    Inherits TempTestData
 
     Public Structure GAS_DATA
         Public Hexane As Short
@@ -283,6 +339,15 @@ Public Class GasTestData
         Public VehicleData() As String
     End Structure
     Private m_GasData As GAS_DATA
+
+    Public Sub New(ByVal InData() As Byte)
+        MyBase.New(InData)
+        If m_DataValid <> O400TestDataValidity.DS_V_OK Then Return
+        ReadTimeStamp(InData)
+        m_GasData = ReadGasSet(InData)
+        m_GasData.VehicleData = ReadVehicleData(InData)
+        m_GasData.VehicleDataCount = m_GasData.VehicleData.Length
+    End Sub
 
     ''' <summary>
     ''' Gets Gas test data
@@ -301,7 +366,7 @@ End Class
 ''' </summary>
 ''' <remarks></remarks>
 Public Class HiLoTestData
-    Inherits TestData
+    Inherits TempTestData
     Public Structure HILO_DATA
         Public HiHexane As Short
         Public HiPropane As Integer
@@ -329,6 +394,38 @@ Public Class HiLoTestData
 
     Private m_HiLoData As HILO_DATA
 
+    Public Sub New(ByVal InData() As Byte)
+        MyBase.New(InData)
+        If m_DataValid <> O400TestDataValidity.DS_V_OK Then Return
+        ReadTimeStamp(InData)
+        Dim Hi As GasTestData.GAS_DATA = ReadGasSet(InData)
+        Dim Lo As GasTestData.GAS_DATA = ReadGasSet(InData)
+        With m_HiLoData
+            .HiHexane = Hi.Hexane
+            .HiPropane = Hi.Propane
+            .HiCO2 = Hi.CO2
+            .HiCO = Hi.CO
+            .HiO2 = Hi.O2
+            .HiNOx = Hi.NOx
+            .HiLambda = Hi.Lambda
+            .HiRPM = Hi.RPM
+            .HiOilTemperature = Hi.OilTemperature
+            .HiLambdaType = Hi.LambdaType
+            .LoHexane = Lo.Hexane
+            .LoPropane = Lo.Propane
+            .LoCO2 = Lo.CO2
+            .LoCO = Lo.CO
+            .LoO2 = Lo.O2
+            .LoNOx = Lo.NOx
+            .LoLambda = Lo.Lambda
+            .LoRPM = Lo.RPM
+            .LoOilTemperature = Lo.OilTemperature
+            .LoLambdaType = Lo.LambdaType
+            .VehicleData = ReadVehicleData(InData)
+            .VehicleDataCount = .VehicleData.Length
+        End With
+    End Sub
+
     ''' <summary>
     ''' Gets HILO Gas test data
     ''' </summary>
@@ -345,7 +442,7 @@ End Class
 ''' </summary>
 ''' <remarks></remarks>
 Public Class SmokeTestData
-    Inherits TestData
+    Inherits TempTestData
     Public Structure SMOKE_DATA
         Public Opacity As Double
         Public kValue As Double
@@ -358,6 +455,23 @@ Public Class SmokeTestData
     End Structure
 
     Private m_SmokeData As SMOKE_DATA
+
+    ''' <summary>
+    ''' Opacity and k value are scaled as SmokeData scales them; the oil temperature is signed.
+    ''' </summary>
+    Public Sub New(ByVal InData() As Byte)
+        MyBase.New(InData)
+        If m_DataValid <> O400TestDataValidity.DS_V_OK Then Return
+        ReadTimeStamp(InData)
+        m_SmokeData.Opacity = ReadWord(InData) / 10
+        m_SmokeData.kValue = ReadWord(InData) / 100
+        m_SmokeData.RPM = ReadWord(InData)
+        m_SmokeData.OilTemperature = nSigned(ReadWord(InData))
+        m_SmokeData.GasTemperature = ReadWord(InData)
+        m_SmokeData.TubeTemperature = ReadWord(InData)
+        m_SmokeData.VehicleData = ReadVehicleData(InData)
+        m_SmokeData.VehicleDataCount = m_SmokeData.VehicleData.Length
+    End Sub
 
     ''' <summary>
     ''' Get smoke test data
@@ -375,7 +489,7 @@ End Class
 ''' </summary>
 ''' <remarks></remarks>
 Public Class AccelerationTestData
-    Inherits TestData
+    Inherits TempTestData
     Public Structure ACC_SMOKE_DATA
         Public Opacity As Double
         Public kValue As Double
@@ -387,6 +501,27 @@ Public Class AccelerationTestData
     Private m_VehicleDataCount As Integer
     Private m_VehicleData() As String
     Private m_AccCount As Integer
+
+    ''' <summary>
+    ''' A count byte, then that many opacity, k value, RPM and oil temperature sets, scaled as in
+    ''' SmokeTestData.
+    ''' </summary>
+    Public Sub New(ByVal InData() As Byte)
+        MyBase.New(InData)
+        If m_DataValid <> O400TestDataValidity.DS_V_OK Then Return
+        ReadTimeStamp(InData)
+        m_AccCount = InData(m_DataIndex)
+        m_DataIndex += 1
+        ReDim m_AccSmokeData(m_AccCount - 1)
+        For i As Integer = 0 To m_AccCount - 1
+            m_AccSmokeData(i).Opacity = ReadWord(InData) / 10
+            m_AccSmokeData(i).kValue = ReadWord(InData) / 100
+            m_AccSmokeData(i).RPM = ReadWord(InData)
+            m_AccSmokeData(i).OilTemperature = nSigned(ReadWord(InData))
+        Next
+        m_VehicleData = ReadVehicleData(InData)
+        m_VehicleDataCount = m_VehicleData.Length
+    End Sub
 
     ''' <summary>
     ''' Gets acceleration smoke test data

@@ -1214,13 +1214,13 @@ Public Class PlusOBDCom
 
             If Test_T.CheckValidity = O400TestDataValidity.DS_V_OK Then
                 Select Case Test_T.GetTestType
-                    Case O400TestType.TEST_TYPE_HILO
+                    Case O400TestDataTypes.DS_HI_LO
                         Test_T = New HiLoTestData(bytPayload)
-                    Case O400TestType.TEST_TYPE_GAS
+                    Case O400TestDataTypes.DS_STANDARD_GAS
                         Test_T = New GasTestData(bytPayload)
-                    Case O400TestType.TEST_TYPE_SMOKE
+                    Case O400TestDataTypes.DS_STANDARD_SMOKE
                         Test_T = New SmokeTestData(bytPayload)
-                    Case O400TestType.TEST_TYPE_SMOG
+                    Case O400TestDataTypes.DS_ACCELERATION
                         Test_T = New AccelerationTestData(bytPayload)
                 End Select
             End If

@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 
 Namespace PlusOBDCom
 Public Class RS232Com
-    Inherits PlusOBDCom.Channel
+    Inherits Channel
 
     ''' <summary>
     ''' Shared, so one lock covers every instance: only one Send runs at a time, even across

@@ -25,7 +25,7 @@ Public Class SmokeData
     m_SmokeData = New SMOKE_DATA
 
     index = 11
-    m_StatusBlock = New PlusOBDCom.StatusBlock(InData, index)
+    m_StatusBlock = New StatusBlock(InData, index)
 
     index += (InData(11) + 1)
     ' Needs at least 12 payload bytes after the status block, otherwise Array.Copy throws.
