@@ -1056,20 +1056,18 @@ Public Class Form1
                     strFilename = GetExtractPath(target, strExtract)
                     IO.File.WriteAllBytes(strFilename, data)
 
-                    If filename.EndsWith("srecord.srec") Then
-                        If (System.IO.Path.GetExtension(strExtract) = ".banana") Then
-                            MessageText.AppendText(vbCrLf & "Found Firmware banana file")
-                            strFirmware = strFilename
-                        ElseIf (System.IO.Path.GetExtension(strExtract) = ".settings") Then
-                            MessageText.AppendText(vbCrLf & "Found Settings file")
-                            strSettings = strFilename
-                        ElseIf (System.IO.Path.GetExtension(strExtract) = ".xlanguage") Then
-                            MessageText.AppendText(vbCrLf & "Found x-Language file")
-                            strLanguage = strFilename
-                        ElseIf (System.IO.Path.GetExtension(strExtract) = ".xpicture") Then
-                            MessageText.AppendText(vbCrLf & "Found leading x-Picture file")
-                            quePicture.Enqueue(strFilename)
-                        End If
+                    If (System.IO.Path.GetExtension(strExtract) = ".banana") Then
+                        MessageText.AppendText(vbCrLf & "Found Firmware banana file")
+                        strFirmware = strFilename
+                    ElseIf (System.IO.Path.GetExtension(strExtract) = ".settings") Then
+                        MessageText.AppendText(vbCrLf & "Found Settings file")
+                        strSettings = strFilename
+                    ElseIf (System.IO.Path.GetExtension(strExtract) = ".xlanguage") Then
+                        MessageText.AppendText(vbCrLf & "Found x-Language file")
+                        strLanguage = strFilename
+                    ElseIf (System.IO.Path.GetExtension(strExtract) = ".xpicture") Then
+                        MessageText.AppendText(vbCrLf & "Found leading x-Picture file")
+                        quePicture.Enqueue(strFilename)
                     End If
                 End If
             Next
