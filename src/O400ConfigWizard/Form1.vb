@@ -1056,7 +1056,7 @@ Public Class Form1
                     strFilename = GetExtractPath(target, strExtract)
                     IO.File.WriteAllBytes(strFilename, data)
 
-                    If (System.IO.Path.GetExtension(strExtract) = ".banana") Then
+                    If (System.IO.Path.GetExtension(strExtract) = ".srec") Then
                         MessageText.AppendText(vbCrLf & "Found Firmware banana file")
                         strFirmware = strFilename
                     ElseIf (System.IO.Path.GetExtension(strExtract) = ".settings") Then
@@ -1132,7 +1132,7 @@ OpenExitSub:
                     strFilename = GetExtractPath(target, strExtract)
                     IO.File.WriteAllBytes(strFilename, data)
 
-                    If (System.IO.Path.GetExtension(strExtract) = ".banana") Then
+                    If (System.IO.Path.GetExtension(strExtract) = ".srec") Then
                         strFirmware = strFilename
                     ElseIf (System.IO.Path.GetExtension(strExtract) = ".settings") Then
                         strSettings = strFilename
