@@ -721,7 +721,7 @@ Public Class Form1
         bytSendData(3) = (Addr And &HFF)
 
         For i = 0 To 3
-            bytchecksum += bytSendData(i)
+            bytchecksum = (CInt(bytchecksum) + bytSendData(i)) And &HFF
         Next
 
         bytSendData(4) = 255 - bytchecksum

@@ -166,7 +166,9 @@ Namespace PlusOBDCom
         Friend Overrides Function Send(ByRef objMessage As Message, Optional ByVal intExpectedLength As Integer = 0) As Message
 
             Dim intReadLen As Integer
-            Dim objResponse(1000) As Byte
+            ' The reply is a placeholder of zeros, since replies come through Monitor. Message.ToBytes
+            ' adds two CRC bytes in a 501-byte buffer, so the placeholder holds at most 499.
+            Dim objResponse(498) As Byte
             Dim bolStartSet As Boolean = False
 
             bolStartSet = False
