@@ -9,5 +9,5 @@ dotnet build stubs/Updater/Updater.vbproj -nologo
 gcc -shared -fPIC -O2 -Wall -o src/bin/Debug/net48/libFTD2XX.so stubs/FTD2XX/ftd2xx.c -lpthread
 if [ "${1:-}" = test ]; then
   LD_LIBRARY_PATH="$PWD/src/bin/Debug/net48" xvfb-run -a mono \
-    "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" tests/bin/Debug/net48/Tests.dll
+    "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" tests/bin/Debug/net48/Tests.dll -noshadow
 fi

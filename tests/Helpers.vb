@@ -78,6 +78,18 @@ Friend Module Ui
         End Try
     End Function
 
+    ''' <summary>
+    ''' Pumps the UI thread's messages until the condition holds, failing after the limit.
+    ''' </summary>
+    Public Sub WaitUntil(ByVal condition As Func(Of Boolean), ByVal intSeconds As Integer)
+        Dim datLimit As DateTime = DateTime.Now.AddSeconds(intSeconds)
+        Do Until condition()
+            Assert.True(DateTime.Now < datLimit, "Timed out after " & intSeconds & " s")
+            Application.DoEvents()
+            Thread.Sleep(5)
+        Loop
+    End Sub
+
     Public Function ControlText(ByVal frmForm As Form1, ByVal strName As String) As String
         Return DirectCast(GetField(frmForm, strName), Control).Text
     End Function
@@ -144,3 +156,108 @@ Friend Module TestFiles
         End Using
     End Function
 End Module
+
+''' <summary>
+''' The O400 device stand-in, started once for the tests on a free port that the FTDI driver
+''' stand-in is pointed at; its printed lines are kept.
+''' </summary>
+Friend Module Device
+    Private m_Process As Process
+    Private ReadOnly m_Lines As New List(Of String)
+    Private m_strPort As String
+
+    Public Sub Start()
+        SyncLock m_Lines
+            If m_Process IsNot Nothing Then
+                Environment.SetEnvironmentVariable("O400_DEVICE_PORT", m_strPort)
+                Return
+            End If
+            Dim lsnFree As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            lsnFree.Start()
+            m_strPort = CStr(DirectCast(lsnFree.LocalEndpoint, Net.IPEndPoint).Port)
+            lsnFree.Stop()
+            Environment.SetEnvironmentVariable("O400_DEVICE_PORT", m_strPort)
+            Dim strExe As String = Path.Combine(Path.GetDirectoryName(GetType(Device).Assembly.Location), "..", "..", "..", "..", "stubs", "O400Device", "bin", "Debug", "net48", "O400Device.exe")
+            Dim psiDevice As New ProcessStartInfo("mono", """" & strExe & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+            m_Process = Process.Start(psiDevice)
+            AddHandler m_Process.OutputDataReceived, Sub(sender, e)
+                                                          If e.Data Is Nothing Then Return
+                                                          SyncLock m_Lines
+                                                              m_Lines.Add(e.Data)
+                                                          End SyncLock
+                                                      End Sub
+            m_Process.BeginOutputReadLine()
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(sender, e) m_Process.Kill()
+        End SyncLock
+        Assert.True(SpinWait.SpinUntil(Function() Lines(0).Any(Function(l) l.Contains("listening")), 10000), "The device stand-in did not start")
+    End Sub
+
+    ''' <summary>
+    ''' How many lines the device has printed so far.
+    ''' </summary>
+    Public Function Mark() As Integer
+        SyncLock m_Lines
+            Return m_Lines.Count
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' The lines printed since the mark.
+    ''' </summary>
+    Public Function Lines(ByVal intMark As Integer) As List(Of String)
+        SyncLock m_Lines
+            Return m_Lines.GetRange(intMark, m_Lines.Count - intMark)
+        End SyncLock
+    End Function
+End Module
+
+''' <summary>
+''' A peer that the FTDI driver stand-in reaches instead of the device stand-in while it is in use:
+''' every connection runs the given conversation.
+''' </summary>
+Friend Class FakeDevice
+    Implements IDisposable
+
+    Private ReadOnly m_Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+    Private ReadOnly m_strOldPort As String = Environment.GetEnvironmentVariable("O400_DEVICE_PORT")
+
+    Public Sub New(ByVal conversation As Action(Of Net.Sockets.NetworkStream))
+        m_Listener.Start()
+        Environment.SetEnvironmentVariable("O400_DEVICE_PORT", CStr(DirectCast(m_Listener.LocalEndpoint, Net.IPEndPoint).Port))
+        Dim thrAccept As New Thread(Sub()
+                                        Try
+                                            Do
+                                                Dim tcpLink = m_Listener.AcceptTcpClient()
+                                                tcpLink.NoDelay = True
+                                                Dim thrLink As New Thread(Sub()
+                                                                              Try
+                                                                                  conversation(tcpLink.GetStream())
+                                                                              Catch ex As Exception
+                                                                              End Try
+                                                                              tcpLink.Close()
+                                                                          End Sub)
+                                                thrLink.IsBackground = True
+                                                thrLink.Start()
+                                            Loop
+                                        Catch ex As Net.Sockets.SocketException
+                                        End Try
+                                    End Sub)
+        thrAccept.IsBackground = True
+        thrAccept.Start()
+    End Sub
+
+    Public Shared Function ReadBytes(ByVal stmLink As Stream, ByVal intCount As Integer) As Byte()
+        Dim bytData(intCount - 1) As Byte
+        For i As Integer = 0 To intCount - 1
+            Dim intByte As Integer = stmLink.ReadByte()
+            If intByte < 0 Then Throw New EndOfStreamException()
+            bytData(i) = CByte(intByte)
+        Next
+        Return bytData
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Listener.Stop()
+        Environment.SetEnvironmentVariable("O400_DEVICE_PORT", m_strOldPort)
+    End Sub
+End Class
