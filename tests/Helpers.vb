@@ -187,7 +187,8 @@ Friend Module Device
                                                           End SyncLock
                                                       End Sub
             m_Process.BeginOutputReadLine()
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(sender, e) m_Process.Kill()
+            ' The tests run in an AppDomain of the runner's, which unloads before the process exits.
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub(sender, e) m_Process.Kill()
         End SyncLock
         Assert.True(SpinWait.SpinUntil(Function() Lines(0).Any(Function(l) l.Contains("listening")), 10000), "The device stand-in did not start")
     End Sub

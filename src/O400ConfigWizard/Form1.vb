@@ -1918,6 +1918,21 @@ SendPictureExit:
     End Sub
 
     ''' <summary>
+    ''' Sends each row of the loaded language-strings table: its language, button id and text.
+    ''' </summary>
+    Private Sub cmdSendStrings_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdSendStrings.Click
+        For Each rowText As DataRow In CType(dgvTexts.DataSource, DataTable).Rows
+            Dim bytText() As Byte = StrToByteArray(CStr(rowText(PlusOBDCom.STR_BUTTON_STRING)))
+            Dim hshData As New Hashtable
+            hshData(PlusOBDCom.STR_LANGUAGE) = CInt(rowText(PlusOBDCom.STR_LANGUAGE))
+            hshData(PlusOBDCom.STR_BUTTON_ID) = CInt(rowText(PlusOBDCom.STR_BUTTON_ID))
+            hshData(PlusOBDCom.STR_BUTTON_STRING) = bytText
+            hshData(PlusOBDCom.STR_BUTTON_STRING_LENGTH) = bytText.Length
+            Send(hshData)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Code page 1252 maps each character to one byte, so the array length equals the string
     ''' length.
     ''' </summary>
@@ -1974,6 +1989,7 @@ SendPictureExit:
         m_objComObdp.SetPreProcessedSettings(CType(dgvSettings.DataSource, DataTable))
     End Sub
     Private Sub cmdSendSettings_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdSendSettings.Click
+        InitiateCommunication()
         SendSettings()
     End Sub
     Private Function GetFilename(ByVal Filter As String) As String
@@ -2004,6 +2020,31 @@ SendPictureExit:
 
     Private Sub cmdGetSettingsName_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdGetSettingsName.Click
         txtCustSettings.Text = GetFilename("settings files|*.settings")
+    End Sub
+
+    ''' <summary>
+    ''' Packs the chosen firmware, language and settings files into one package, a part per file
+    ''' named after it, as OpenPackFile reads it. The package is written beside the first chosen
+    ''' file, named after it with the extension .opf.
+    ''' </summary>
+    Private Sub cmdMakeCustomerFile_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdMakeCustomerFile.Click
+        Dim strFiles() As String = (New String() {txtCustFirmware.Text, txtCustLanguage.Text, txtCustSettings.Text}).Where(Function(strFile) strFile <> String.Empty).ToArray()
+        If strFiles.Length = 0 Then
+            MessageBox.Show("Choose a firmware, language or settings file first.", "Make customer file")
+            Return
+        End If
+
+        Dim strOutput As String = System.IO.Path.ChangeExtension(strFiles(0), ".opf")
+        Using pkgCustomer As Package = Package.Open(strOutput, FileMode.Create)
+            For Each strFile As String In strFiles
+                Dim part As PackagePart = pkgCustomer.CreatePart(PackUriHelper.CreatePartUri(New Uri(System.IO.Path.GetFileName(strFile), UriKind.Relative)), "application/octet-stream")
+                Dim data() As Byte = IO.File.ReadAllBytes(strFile)
+                Using stream As Stream = part.GetStream()
+                    stream.Write(data, 0, data.Length)
+                End Using
+            Next
+        End Using
+        txtCustOutput.Text = strOutput
     End Sub
 
     ''' <summary>
