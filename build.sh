@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
-# Builds the wizard, the tests, the device stand-in they use and the other stand-ins in stubs/; "bash build.sh test" then runs the tests
-# under Xvfb, against the device stand-in.
+# Builds the wizard, the tests, the device stand-in they use and the other stand-ins in stubs/;
+# "bash build.sh test" then runs the tests under Xvfb, against the device stand-in.
 set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build tests/Tests.vbproj -nologo
