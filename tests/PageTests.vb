@@ -72,7 +72,7 @@ Public Class PageTests
                    Dim tmrAnswer As New Windows.Forms.Timer With {.Interval = 50}
                    AddHandler tmrAnswer.Tick, Sub()
                                                   For Each frmOpen As Form In Application.OpenForms
-                                                      If frmOpen IsNot frmForm Then
+                                                      If TypeOf frmOpen IsNot O400ConfigWizard.Form1 Then
                                                           strCaption = frmOpen.Text
                                                           tmrAnswer.Stop()
                                                           frmOpen.Close()

@@ -478,7 +478,7 @@ Friend Class Message
         READ_FLASH_COMMAND = 18
         SWITCH_SCREEN_BUF_COMMAND = 20
         ERASE_FLASH_COMMAND = 21
-        READ_LOG_COMMAND = 26
+        READ_LOG_COMMAND = 26 ' No number is known; 26 is free in the GP range of OBDPCommands.
         GET_MODE_PID_COMMAND = 35
         READ_DEBUG_COMMAND = 39
 
