@@ -3,7 +3,7 @@ Imports System.IO.Ports
 ''' <summary>
 ''' Stand-in for the RS232 serial library that RS232Com uses, written on System.IO.Ports.SerialPort.
 ''' Port N opens the port named COM followed by N; under Mono on Linux that name is a path, so a
-''' link named COM1 to a pty serves.
+''' link named COM1 to a serial device serves (Mono can't open a pty as a serial port).
 ''' </summary>
 Public Class Rs232
     Implements IDisposable
