@@ -164,19 +164,14 @@ End Module
 Friend Module Device
     Private m_Process As Process
     Private ReadOnly m_Lines As New List(Of String)
-    Private m_strPort As String
 
     Public Sub Start()
         SyncLock m_Lines
-            If m_Process IsNot Nothing Then
-                Environment.SetEnvironmentVariable("O400_DEVICE_PORT", m_strPort)
-                Return
-            End If
+            If m_Process IsNot Nothing Then Return
             Dim lsnFree As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
             lsnFree.Start()
-            m_strPort = CStr(DirectCast(lsnFree.LocalEndpoint, Net.IPEndPoint).Port)
+            Environment.SetEnvironmentVariable("O400_DEVICE_PORT", CStr(DirectCast(lsnFree.LocalEndpoint, Net.IPEndPoint).Port))
             lsnFree.Stop()
-            Environment.SetEnvironmentVariable("O400_DEVICE_PORT", m_strPort)
             Dim strExe As String = Path.Combine(Path.GetDirectoryName(GetType(Device).Assembly.Location), "..", "..", "..", "..", "stubs", "O400Device", "bin", "Debug", "net48", "O400Device.exe")
             Dim psiDevice As New ProcessStartInfo("mono", """" & strExe & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
             m_Process = Process.Start(psiDevice)
