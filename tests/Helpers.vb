@@ -252,6 +252,24 @@ Friend Class FakeDevice
         Return bytData
     End Function
 
+    ''' <summary>
+    ''' Reads up to the next end byte and returns the frame from its last start byte on.
+    ''' </summary>
+    Public Shared Function ReadFrame(ByVal stmLink As Stream) As Byte()
+        Dim lstFrame As New List(Of Byte)
+        Do
+            lstFrame.Add(ReadBytes(stmLink, 1)(0))
+        Loop Until lstFrame.Last() = 3
+        Return lstFrame.Skip(lstFrame.LastIndexOf(2)).ToArray()
+    End Function
+
+    ''' <summary>
+    ''' A frame from the device to the PC that the program reads as the given module payload.
+    ''' </summary>
+    Public Shared Function ReplyFrame(ByVal bytAnswer() As Byte) As Byte()
+        Return New PlusOBDCom.Message(New Byte() {7, 0, 0, 0, 0, 48, 0, 0, 0, 0}.Concat(bytAnswer).ToArray(), False).ToEscapedBytes()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         m_Listener.Stop()
         Environment.SetEnvironmentVariable("O400_DEVICE_PORT", m_strOldPort)

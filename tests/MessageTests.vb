@@ -16,6 +16,20 @@ Public Class MessageTests
         Assert.Equal(New Byte() {&HA0, 1}, objSent.CalcCRC(New Byte() {1}))
 
         bytFrame(9) = bytFrame(9) Xor CByte(&H10)
-        Assert.Null(New PlusOBDCom.Message(bytFrame, True).Payload)
+        Dim objDamaged As New PlusOBDCom.Message(bytFrame, True)
+        Assert.False(objDamaged.Success)
+        Assert.Null(objDamaged.Payload)
+    End Sub
+
+    <Fact>
+    Public Sub AnAnalyserMessageTakesEachStatusFlagFromItsOwnStatusByte()
+        ' Source type 41 is the analyser's: command 37, a status block of two bytes, then payload 9.
+        Dim objSent As New PlusOBDCom.Message(New Byte() {48, 0, 0, 0, 0, 41, 0, 0, 0, 0, 37, 2, 5, &H80, 9}, False)
+        Dim objReceived As New PlusOBDCom.Message(objSent.ToEscapedBytes(), True)
+        For Each objMessage As PlusOBDCom.Message In {objSent, objReceived}
+            ' A flag's id is its byte's index times 10 plus its bit: bits 0 and 2 of 5, bit 7 of &H80.
+            Assert.Equal({0, 2, 17}, objMessage.Status.Cast(Of Integer)())
+            Assert.Equal(New Byte() {9}, objMessage.Payload)
+        Next
     End Sub
 End Class

@@ -25,10 +25,12 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub TheSettingsPageSendsALoadedTableWithoutADownloadBeforeIt()
+    Public Sub TheSettingsPageSendsALoadedTableWithoutADownloadBeforeItInFramesOfTheirOwnLength()
         Device.Start()
         Dim strSettings As String = Path.Combine(TestFiles.NewFolder(), "a.settings")
-        File.WriteAllBytes(strSettings, TestFiles.Encrypted(TestFiles.SettingsTable(New Object() {5, ChrW(5) & ChrW(0) & ChrW(&H3C)}, New Object() {8, ChrW(8) & ChrW(&H12)}), "SETTINGS"))
+        ' The last record does not fit in the frame of the others, so it goes in a second frame.
+        File.WriteAllBytes(strSettings, TestFiles.Encrypted(TestFiles.SettingsTable(New Object() {5, ChrW(5) & ChrW(0) & ChrW(&H3C)}, New Object() {8, ChrW(8) & ChrW(&H12)},
+            New Object() {238, ChrW(238) & New String("A"c, 100)}, New Object() {238, ChrW(238) & New String("B"c, 100)}), "SETTINGS"))
         Dim intMark As Integer = Device.Mark()
         Ui.Run(Sub()
                    Dim frmForm = Ui.ShownForm()
@@ -37,7 +39,9 @@ Public Class PageTests
                    Click(frmForm, 5, "cmdSendSettings")
                    frmForm.Close()
                End Sub)
-        Assert.True(SpinWait.SpinUntil(Function() Device.Lines(intMark).Contains("settings records: 05 00 3C 08 12"), 10000), "The settings did not arrive")
+        Dim strFirst As String = "settings records: 05 00 3C 08 12 EE" & String.Concat(Enumerable.Repeat(" 41", 100))
+        Assert.True(SpinWait.SpinUntil(Function() Device.Lines(intMark).Contains("settings records: EE" & String.Concat(Enumerable.Repeat(" 42", 100))), 10000), "The settings did not arrive")
+        Assert.Contains(strFirst, Device.Lines(intMark))
     End Sub
 
     <Fact>

@@ -91,7 +91,8 @@ Namespace PlusOBDCom
 
         ''' <summary>
         ''' Returns 100 + status if listing fails, or 200 if no description contains "PLUSOBD".
-        ''' Otherwise it tries each match in list order and keeps the first that initialises.
+        ''' Otherwise it tries each match in list order and keeps the first that initialises; when
+        ''' none does, it returns the last failure and opens nothing.
         ''' </summary>
         Public Overrides Function OpenPort() As ChannelResult
 
@@ -149,6 +150,9 @@ Namespace PlusOBDCom
 
             If result Is Nothing Then
                 result = New ChannelResult(1000)
+            End If
+            If result.Result <> ChannelResult.chResults.OK Then
+                Return result
             End If
 
             ' Initialize closed the device, so it is opened again for the session.
@@ -259,6 +263,8 @@ Namespace PlusOBDCom
                                 ElseIf FT_Status <> 0 Then
                                     Throw New CIOChannelException("An error [" & FT_Status & "] occurred while reading port.")
                                 End If
+                                ' A read that timed out brings no byte, and bRet still holds the last one.
+                                If intReadLen = 0 Then Continue While
 
                                 ' A new start byte drops any partial frame and restarts at index
                                 ' 0. It also sets the read timeout to 50 ms, which stays in force

@@ -97,7 +97,7 @@ Friend Class Message
             ' Beräkna CRC (OK om 0)
             tempBytCRC = CalcCRC(bytInput)
             ' A CRC taken over the message including its trailing CRC bytes is 0,0 when the
-            ' message is intact. Otherwise no field is read.
+            ' message is intact. Otherwise no field is read and Success is False.
             If tempBytCRC(0) = 0 And tempBytCRC(1) = 0 Then
                 ' Läs mottagaradress från byte 0-4
                 m_destType = bytInput(0)
@@ -130,7 +130,7 @@ Friend Class Message
                         For jj = 0 To 7
 
                             ' Om biten är satt, lägg till ett id i samlingen
-                            If (bytInput(i) And 1 * (2 ^ jj)) > 0 Then
+                            If (m_bytStatusBlock(ii) And 1 * (2 ^ jj)) > 0 Then
                                 ' The flag id is the byte index times 10 plus the bit number, e.g.
                                 ' byte 1 bit 3 gives 13. Its string form is the Collection key.
                                 Dim intId As Integer = ii * 10 + jj
@@ -151,6 +151,8 @@ Friend Class Message
                     System.Array.Copy(bytInput, i, m_bytPayload, 0, bytInput.Length - i - 2)
                 End If
                 System.Array.Copy(bytInput, (bytInput.Length - 2), m_bytCRC, 0, 2) ' Läs CRC'n
+            Else
+                m_success = False
             End If
         Else
             ' Läs mottagaradress från byte 0-4
@@ -181,7 +183,7 @@ Friend Class Message
                     For jj = 0 To 7
 
                         ' Om biten är satt, lägg till ett id i samlingen
-                        If (bytInput(lngIndex) And 1 * (2 ^ jj)) > 0 Then
+                        If (m_bytStatusBlock(ii) And 1 * (2 ^ jj)) > 0 Then
                             ' Same id scheme as in the escaped branch.
                             Dim intId As Integer = ii * 10 + jj
                             m_colStatusFlags.Add(ii * 10 + jj, CStr(intId))

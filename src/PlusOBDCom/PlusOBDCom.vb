@@ -579,16 +579,17 @@ Public Class PlusOBDCom
                 ' A record that pushed the frame past 190 bytes is undone by rewinding Position.
                 ' The setting goes back to the tail of the queue, so it reaches the instrument
                 ' after settings queued behind it.
-                If Position > 190 Then
-                    'Puo scatenare un problema!
+                Dim bolRewound As Boolean = Position > 190
+                If bolRewound Then
                     Position = LatestSettingsPos
                     queSettings.Enqueue(objSetting)
                 End If
 
-                ' Once past 120 bytes the frame is closed with &HEF, sent, and a new one is
-                ' started. The margin below 190 leaves room for the next record. Factory,
-                ' distributor and customer results are ORed across all frames sent.
-                If Position > 120 Then
+                ' Once past 120 bytes, or when a record did not fit, the frame is closed with
+                ' &HEF, sent, and a new one is started. The margin below 190 leaves room for the
+                ' next record. Factory, distributor and customer results are ORed across all
+                ' frames sent.
+                If Position > 120 OrElse bolRewound Then
 
                     AddByte(bytMessage, Position, &HEF)
                     ReDim Preserve bytMessage(0 To Position)
@@ -878,6 +879,7 @@ Public Class PlusOBDCom
 
                         Dim CopiedBytes As Integer = 0
                         Dim bytTextBuffer As Byte() = StrToByteArray(CStr(ROW.Item(STR_VALUE)))
+                        If bytTextBuffer.Length > 150 Then ReDim Preserve bytTextBuffer(149)
                         Position = AddByte(bytMessage, Position, bytTextBuffer.Length + 1)
                         For Each A As Byte In bytTextBuffer
                             Position = AddByte(bytMessage, Position, A)
@@ -888,7 +890,7 @@ Public Class PlusOBDCom
                         Next
 
                         Position = AddByte(bytMessage, Position, &H0)
-                        ' The offset advances by the full encoded length plus the terminator.
+                        ' The offset advances by the sent text length plus the terminator.
                         BitCount += bytTextBuffer.Length + 1
                         ColumnCounter += 1
 
@@ -1005,6 +1007,7 @@ Public Class PlusOBDCom
                             Next
                         Else
                             AddByte(bytMessage, Position, &HEF)
+                            bytMessage(MyLenPosition) = Position - 9
                             ReDim Preserve bytMessage(0 To Position)
 
                             objSent = New Message(bytMessage, False)
@@ -1669,7 +1672,7 @@ Public Class PlusOBDCom
             Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_OBD_MODULE)
             Position = AddByte(bytMessage, Position, &HFF)
             Position = AddByte(bytMessage, Position, &H4)
-            Position = AddByte(bytMessage, Position, Message.OPUS_COMMANDS.READ_DEBUG_COMMAND)
+            AddByte(bytMessage, Position, Message.OPUS_COMMANDS.READ_DEBUG_COMMAND)
             ReDim Preserve bytMessage(0 To Position)
 
             objSent = New Message(bytMessage, False)

@@ -34,7 +34,7 @@ Public Class RS232Com
                     blnFrameDone = False
 
                     ' Change timeout to read all bytes in frame
-                    m_Rs232.Timeout = 500
+                    m_Rs232.Timeout = m_iComTimeout
                     Do
                         ' Loop byte by byte and look for start (0x02) and end 0x03.  0x03 must be the last byte read.
                         intBytesRead = m_Rs232.Read(1)
@@ -59,8 +59,7 @@ Public Class RS232Com
                                 ' is dropped from the frame.
                                 intOffset = 0
                                 ' The buffer holds 513 bytes. A longer frame throws
-                                ' CIOChannelException, which the catch below turns into
-                                ' Channel.CIOChannelException.
+                                ' Channel.CIOChannelException, which the catch below passes on.
                                 EnsureFrameCapacity(bytReceived, intOffset, m_Rs232.InputStream.Length)
                                 Array.Copy(m_Rs232.InputStream, x, bytReceived, intOffset, (m_Rs232.InputStream.Length - x))
                                 intOffset += m_Rs232.InputStream.Length
@@ -93,7 +92,8 @@ Public Class RS232Com
                             End If
                         End If
 
-                    Loop While intOffset <= 0 OrElse bytReceived(intOffset - 1) <> &H3S
+                    ' An end byte before any start byte does not end the frame.
+                    Loop While Not blnFrameDone OrElse intOffset <= 0 OrElse bytReceived(intOffset - 1) <> &H3S
                     ReDim Preserve bytReceived(intOffset - 1)
                     m_mut.ReleaseMutex() 'Finish; release exclusive access.
                 End If
@@ -106,6 +106,9 @@ Public Class RS232Com
             Catch exRS232 As Rs232.CIOChannelException
                 m_mut.ReleaseMutex()
                 Throw New Channel.CIOChannelException(exRS232.Message)
+            Catch exChannel As Channel.CIOChannelException
+                m_mut.ReleaseMutex()
+                Throw
             Catch ex As Exception
                 m_mut.ReleaseMutex()
                 'since this class isn't set up to log errors
@@ -114,7 +117,8 @@ Public Class RS232Com
             End Try
         Finally
         End Try
-        Return New Message(bytReceived, True)
+        ' Another Send held the port for the whole wait, so nothing was exchanged.
+        Throw New Channel.CIOChannelException("Send message function is interlocked.")
     End Function
 
     Private Shared Sub EnsureFrameCapacity(ByVal bytBuffer() As Byte, ByVal intOffset As Integer, ByVal intCount As Integer)
@@ -271,13 +275,15 @@ Public Class RS232Com
 
         objRegKey = Registry.LocalMachine
         objRegKey = objRegKey.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
-        ' Only value names containing "RDP" are used, and their data, the port name, is queued.
+        ' Value names containing "RDP" are remote-session ports and are skipped; the data of the
+        ' others, the port name, is queued.
         Dim objRegList() As String = objRegKey.GetValueNames
         For intIndex = 0 To objRegList.GetUpperBound(0)
-            If objRegList(intIndex).IndexOf("RDP") <> -1 Then
+            If objRegList(intIndex).IndexOf("RDP") = -1 Then
                 objQueue.Enqueue(objRegKey.GetValue(objRegList(intIndex)))
             End If
         Next
+        objRegKey.Close()
         Return objQueue
     End Function
 

@@ -296,8 +296,9 @@ Module Program
                 Return New Byte() {1, GP_MODULE, 11, READ_RTC, CByte(datNow.Year - 2000), CByte(datNow.Month), CByte(datNow.DayOfWeek),
                                    CByte(datNow.Day), CByte(datNow.Hour), CByte(datNow.Minute), CByte(datNow.Second)}
             Case WRITE_SETTINGS
-                ' The records run up to the closing &HEF, the frame's last byte.
-                Dim lstRecords As List(Of Byte) = lstData.GetRange(0, lstData.Count - 1)
+                ' The records run up to the closing &HEF; the length at index 12 counts from index
+                ' 10 through the &HEF.
+                Dim lstRecords As List(Of Byte) = lstData.GetRange(0, lstMessage(12) - 5)
                 SyncLock m_Lock
                     m_Settings.AddRange(lstRecords)
                 End SyncLock
