@@ -7,6 +7,21 @@ Public Class DownloadTests
         Return Enumerable.Range(0, intCount).Select(Function(i) CByte(i And &HFF)).ToArray()
     End Function
 
+    ''' <summary>
+    ''' The bootloader's side up to the erase: answers the handshake, has an empty log, takes the
+    ''' clock and asks for the erase. False when the link is not the bootloader's.
+    ''' </summary>
+    Private Shared Function Handshake(ByVal stmLink As Stream) As Boolean
+        If stmLink.ReadByte() <> Asc("I") Then Return False
+        stmLink.WriteByte(CByte(Asc("A")))
+        Do Until stmLink.ReadByte() = Asc("S")
+        Loop
+        stmLink.WriteByte(255)
+        FakeDevice.ReadBytes(stmLink, 8)
+        stmLink.WriteByte(CByte(Asc("E")))
+        Return True
+    End Function
+
     <Fact>
     Public Sub DownloadButtonFlashesConfiguresAndRebootsTheDevice()
         Device.Start()
@@ -54,15 +69,9 @@ Public Class DownloadTests
         Dim strFirmware As String = Path.Combine(TestFiles.NewFolder(), "fw.srecord.srec")
         File.WriteAllText(strFirmware, "03AABBCC" & vbCrLf)
         Dim bytFirstErase() As Byte = Nothing
-        ' A bootloader that answers the handshake, has an empty log and refuses the first erase.
+        ' A bootloader that refuses the first erase.
         Using New FakeDevice(Sub(stmLink)
-                                 If stmLink.ReadByte() <> Asc("I") Then Return
-                                 stmLink.WriteByte(CByte(Asc("A")))
-                                 Do Until stmLink.ReadByte() = Asc("S")
-                                 Loop
-                                 stmLink.WriteByte(255)
-                                 FakeDevice.ReadBytes(stmLink, 8)
-                                 stmLink.WriteByte(CByte(Asc("E")))
+                                 If Not Handshake(stmLink) Then Return
                                  bytFirstErase = FakeDevice.ReadBytes(stmLink, 5)
                                  stmLink.WriteByte(0)
                                  stmLink.ReadByte()
@@ -89,11 +98,7 @@ Public Class DownloadTests
         ' Answers the erase, then every row with message number 5.
         Using New FakeDevice(Sub(stmLink)
                                  Do
-                                     Dim lstFrame As New List(Of Byte)
-                                     Do
-                                         lstFrame.Add(FakeDevice.ReadBytes(stmLink, 1)(0))
-                                     Loop Until lstFrame.Last() = 3
-                                     Dim bytRequest() As Byte = New PlusOBDCom.Message(lstFrame.SkipWhile(Function(b) b <> 2).ToArray(), True).Payload
+                                     Dim bytRequest() As Byte = New PlusOBDCom.Message(FakeDevice.ReadFrame(stmLink), True).Payload
                                      Dim bytAnswer() As Byte
                                      If bytRequest(3) = 21 Then
                                          bytAnswer = New Byte() {1, 4, 6, 21, 1, 0}
@@ -101,8 +106,7 @@ Public Class DownloadTests
                                          Interlocked.Increment(intWrites)
                                          bytAnswer = New Byte() {1, 4, 7, 17, 0, 0, 5}
                                      End If
-                                     Dim bytReply() As Byte = New Byte() {7, 0, 0, 0, 0, 48, 0, 0, 0, 0}.Concat(bytAnswer).ToArray()
-                                     Dim bytFrame() As Byte = New PlusOBDCom.Message(bytReply, False).ToEscapedBytes()
+                                     Dim bytFrame() As Byte = FakeDevice.ReplyFrame(bytAnswer)
                                      stmLink.Write(bytFrame, 0, bytFrame.Length)
                                  Loop
                              End Sub)
@@ -118,6 +122,58 @@ Public Class DownloadTests
                    End Sub, 60)
         End Using
         Assert.Equal(1, intWrites)
+    End Sub
+
+    <Fact>
+    Public Sub AFirmwareLineShorterThanItsCountIsReportedAndTheDeviceIsClosed()
+        Dim strFirmware As String = Path.Combine(TestFiles.NewFolder(), "fw.srecord.srec")
+        File.WriteAllText(strFirmware, "05AA" & vbCrLf)
+        Dim bolClosed As Boolean = False
+        ' A bootloader that takes every erase up to the last (type 0), then asks for the lines.
+        Using New FakeDevice(Sub(stmLink)
+                                 If Not Handshake(stmLink) Then Return
+                                 Dim bytErase() As Byte
+                                 Do
+                                     bytErase = FakeDevice.ReadBytes(stmLink, 5)
+                                     stmLink.WriteByte(128)
+                                 Loop Until bytErase(0) = 0
+                                 stmLink.WriteByte(CByte(Asc("R")))
+                                 bolClosed = stmLink.ReadByte() = -1
+                             End Sub)
+            Ui.Run(Sub()
+                       Dim frmForm = Ui.ShownForm()
+                       Ui.SetField(frmForm, "strFirmware", strFirmware)
+                       Ui.CallPrivate(frmForm, "Bootload")
+                       Ui.WaitUntil(Function() CBool(Ui.GetField(frmForm, "bolDownloadComplete")), 30)
+                       Assert.True(CBool(Ui.GetField(frmForm, "bolBootloadError")))
+                       frmForm.Close()
+                   End Sub, 40)
+            Assert.True(SpinWait.SpinUntil(Function() bolClosed, 5000), "The device was left open")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheMonitorPassesOverAShortMessageAndTakesAFrameThatArrivesInTwoParts()
+        Dim bytShort() As Byte = FakeDevice.ReplyFrame(New Byte() {1})
+        Dim bytErased() As Byte = FakeDevice.ReplyFrame(New Byte() {1, 4, 6, 21, 7, 0})
+        ' Waits until the monitor runs, then pauses in the middle of the second frame.
+        Using New FakeDevice(Sub(stmLink)
+                                 Thread.Sleep(1000)
+                                 stmLink.Write(bytShort, 0, bytShort.Length)
+                                 stmLink.Write(bytErased, 0, 12)
+                                 Thread.Sleep(300)
+                                 stmLink.Write(bytErased, 12, bytErased.Length - 12)
+                                 stmLink.ReadByte()
+                             End Sub)
+            Ui.Run(Sub()
+                       Dim frmForm = Ui.ShownForm()
+                       Ui.CallPrivate(frmForm, "StartMonitor")
+                       Ui.WaitUntil(Function() Ui.ControlText(frmForm, "MessageText").Contains("Erase number 7 OK"), 15)
+                       Ui.CallPrivate(frmForm, "StopMonitor")
+                       Ui.WaitUntil(Function() Not DirectCast(Ui.GetField(frmForm, "bgwMonitor"), BackgroundWorker).IsBusy, 10)
+                       frmForm.Close()
+                   End Sub, 30)
+        End Using
     End Sub
 
     <Fact>

@@ -24,10 +24,11 @@ Public Class GridTests
     End Sub
 
     <Fact>
-    Public Sub ACorruptSettingsFileInAPackageIsReportedAndTheDownloadGoesOn()
+    Public Sub ACorruptSettingsFileOrAPictureWithoutItsImageInAPackageDoesNotStopTheDownload()
         Dim strFolder As String = TestFiles.NewFolder()
         Dim strPackage As String = TestFiles.MakePackage(Path.Combine(strFolder, "corrupt.opf"), New Dictionary(Of String, Byte()) From {
-            {"/corrupt.settings", New Byte() {1, 2, 3, 4, 5}}})
+            {"/corrupt.settings", New Byte() {1, 2, 3, 4, 5}},
+            {"/a.xpicture", System.Text.Encoding.ASCII.GetBytes("<FileName><File>" & Guid.NewGuid().ToString("N") & ".bin</File><StartAddress>7995392</StartAddress></FileName>")}})
         Ui.Run(Sub()
                    Dim frmForm = Ui.ShownForm()
                    DirectCast(Ui.GetField(frmForm, "SRecordPathText"), TextBox).Text = strPackage

@@ -951,6 +951,8 @@ Public Class Form1
                 Else
                     bgwDownloader.ReportProgress(3, "Too many entries in FLASH")
                 End If
+            Catch ex As Exception
+                bgwDownloader.ReportProgress(3, ex.Message)
             Finally
                 If srRead IsNot Nothing Then
                     DirectCast(srRead, IDisposable).Dispose()
@@ -1490,6 +1492,8 @@ OpenExitSub:
             Dim barray(64) As Byte
 
             If ((System.IO.File.Exists(strFilename) = False)) Then
+                ' No worker starts, so the picture counts as sent for the caller's wait.
+                m_PictureSent = True
                 GoTo SendPictureExit
             End If
             Dim datastream As IO.FileStream = New System.IO.FileStream(strFilename, IO.FileMode.Open)
@@ -1671,6 +1675,10 @@ SendPictureExit:
     End Sub
 
     Private Sub LogButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles LogButton.Click
+        If bgwDownloader.IsBusy Then
+            MessageText.AppendText(vbCrLf & "Still sending previous data to device. Please wait.")
+            Exit Sub
+        End If
         MessageText.Clear()
         ' Initializing progress bar
 
@@ -1723,7 +1731,8 @@ SendPictureExit:
     Private Sub bgwDownloader_ProgressChanged_1(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles bgwDownloader.ProgressChanged
         Dim i As Integer
 
-        RxBuffer = New Byte(2999) {}
+        ' A buffer of its own: the worker reads its replies into the RxBuffer field meanwhile.
+        Dim RxBuffer() As Byte = New Byte(2999) {}
 
         Try
             Select Case (e.ProgressPercentage)
@@ -2312,8 +2321,10 @@ SendPictureExit:
         Try
             While (Not bgwMonitor.CancellationPending)
                 bytMonitorData = m_objComObdp.Monitor()
-                objOBDPMessage = New OBDPMessage(bytMonitorData)
-                If (bytMonitorData.Length > 0) Then
+                ' A frame whose CRC failed has no payload, and a payload shorter than the four
+                ' header bytes holds no message; both are passed over.
+                If (bytMonitorData IsNot Nothing AndAlso bytMonitorData.Length >= 4) Then
+                    objOBDPMessage = New OBDPMessage(bytMonitorData)
                     bgwMonitor.ReportProgress(1, objOBDPMessage)
                 End If
             End While
@@ -2342,8 +2353,9 @@ SendPictureExit:
                     Case 2
 
                 End Select
+                mIncomming.ReleaseMutex()
             Else
-                If GetType(String()) Is e.UserState.GetType Then
+                If GetType(String) Is e.UserState.GetType Then
                     MessageText.AppendText("***" & e.UserState)
                 End If
             End If
