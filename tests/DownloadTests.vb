@@ -64,30 +64,56 @@ Public Class DownloadTests
         Assert.Contains("Download to device completed", strMessages)
     End Sub
 
-    <Fact>
-    Public Sub AnEraseFrameCarriesItsChecksumAndARefusedEraseEndsTheFlash()
+    ''' <summary>
+    ''' Runs Bootload on a firmware file of the given text against the bootloader conversation,
+    ''' which must end it in an error, and returns the messages shown.
+    ''' </summary>
+    Private Shared Function FailedBootload(ByVal strLines As String, ByVal conversation As Action(Of Stream)) As String
         Dim strFirmware As String = Path.Combine(TestFiles.NewFolder(), "fw.srecord.srec")
-        File.WriteAllText(strFirmware, "03AABBCC" & vbCrLf)
-        Dim bytFirstErase() As Byte = Nothing
-        ' A bootloader that refuses the first erase.
-        Using New FakeDevice(Sub(stmLink)
-                                 If Not Handshake(stmLink) Then Return
-                                 bytFirstErase = FakeDevice.ReadBytes(stmLink, 5)
-                                 stmLink.WriteByte(0)
-                                 stmLink.ReadByte()
-                             End Sub)
+        File.WriteAllText(strFirmware, strLines)
+        Dim strMessages As String = Nothing
+        Using New FakeDevice(Sub(stmLink) If Handshake(stmLink) Then conversation(stmLink))
             Ui.Run(Sub()
                        Dim frmForm = Ui.ShownForm()
                        Ui.SetField(frmForm, "strFirmware", strFirmware)
                        Ui.CallPrivate(frmForm, "Bootload")
                        Ui.WaitUntil(Function() CBool(Ui.GetField(frmForm, "bolDownloadComplete")), 30)
-                       Assert.Contains("Erasing of FLASH failed", Ui.ControlText(frmForm, "MessageText"))
                        Assert.True(CBool(Ui.GetField(frmForm, "bolBootloadError")))
+                       strMessages = Ui.ControlText(frmForm, "MessageText")
                        frmForm.Close()
                    End Sub, 40)
         End Using
+        Return strMessages
+    End Function
+
+    <Fact>
+    Public Sub AnEraseFrameCarriesItsChecksumAndARefusedEraseEndsTheFlash()
+        Dim bytFirstErase() As Byte = Nothing
+        ' A bootloader that refuses the first erase.
+        Dim strMessages As String = FailedBootload("03AABBCC" & vbCrLf, Sub(stmLink)
+                                                                          bytFirstErase = FakeDevice.ReadBytes(stmLink, 5)
+                                                                          stmLink.WriteByte(0)
+                                                                          stmLink.ReadByte()
+                                                                      End Sub)
+        Assert.Contains("Erasing of FLASH failed", strMessages)
         ' Sector &H7FF400 of type &H40; the checksum is 255 less the byte sum, modulo 256.
         Assert.Equal(New Byte() {&H40, &H7F, &HF4, 0, &H4C}, bytFirstErase)
+    End Sub
+
+    <Fact>
+    Public Sub AFirmwareLineShorterThanItsCountIsReportedAndTheDeviceIsClosed()
+        Dim bolClosed As Boolean = False
+        ' A bootloader that takes every erase up to the last (type 0), then asks for the lines.
+        FailedBootload("05AA" & vbCrLf, Sub(stmLink)
+                                            Dim bytErase() As Byte
+                                            Do
+                                                bytErase = FakeDevice.ReadBytes(stmLink, 5)
+                                                stmLink.WriteByte(128)
+                                            Loop Until bytErase(0) = 0
+                                            stmLink.WriteByte(CByte(Asc("R")))
+                                            bolClosed = stmLink.ReadByte() = -1
+                                        End Sub)
+        Assert.True(SpinWait.SpinUntil(Function() bolClosed, 5000), "The device was left open")
     End Sub
 
     <Fact>
@@ -122,34 +148,6 @@ Public Class DownloadTests
                    End Sub, 60)
         End Using
         Assert.Equal(1, intWrites)
-    End Sub
-
-    <Fact>
-    Public Sub AFirmwareLineShorterThanItsCountIsReportedAndTheDeviceIsClosed()
-        Dim strFirmware As String = Path.Combine(TestFiles.NewFolder(), "fw.srecord.srec")
-        File.WriteAllText(strFirmware, "05AA" & vbCrLf)
-        Dim bolClosed As Boolean = False
-        ' A bootloader that takes every erase up to the last (type 0), then asks for the lines.
-        Using New FakeDevice(Sub(stmLink)
-                                 If Not Handshake(stmLink) Then Return
-                                 Dim bytErase() As Byte
-                                 Do
-                                     bytErase = FakeDevice.ReadBytes(stmLink, 5)
-                                     stmLink.WriteByte(128)
-                                 Loop Until bytErase(0) = 0
-                                 stmLink.WriteByte(CByte(Asc("R")))
-                                 bolClosed = stmLink.ReadByte() = -1
-                             End Sub)
-            Ui.Run(Sub()
-                       Dim frmForm = Ui.ShownForm()
-                       Ui.SetField(frmForm, "strFirmware", strFirmware)
-                       Ui.CallPrivate(frmForm, "Bootload")
-                       Ui.WaitUntil(Function() CBool(Ui.GetField(frmForm, "bolDownloadComplete")), 30)
-                       Assert.True(CBool(Ui.GetField(frmForm, "bolBootloadError")))
-                       frmForm.Close()
-                   End Sub, 40)
-            Assert.True(SpinWait.SpinUntil(Function() bolClosed, 5000), "The device was left open")
-        End Using
     End Sub
 
     <Fact>
