@@ -52,7 +52,7 @@ Public MustInherit Class Channel
         ''' </summary>
         Enum chErrors
             NoError = 0
-            RS232UnableToOpon = 10000
+            RS232UnableToOpen = 10000
             CH_FT_UNIT_FOUND = 0
             CH_FT_CREATE_LIST_ERROR = 100
             CH_FT_NO_RF_USB_FOUND = 200

@@ -15,7 +15,7 @@ Namespace PlusOBDCom
         ''' that took it, so Send releases it on that thread before each throw or return.
         ''' </summary>
         Private Shared m_mut As New Mutex
-        Private M_intDeviceCount As Integer
+        Private m_intDeviceCount As Integer
         Private m_intDeviceIndex As Integer
         Private m_strSerialNumber As String
 
@@ -27,45 +27,45 @@ Namespace PlusOBDCom
         Private Function Initialize(ByVal strSerialNumber As String) As ChannelResult
 
             FT_Status = FT_OpenBySerialNumber(strSerialNumber, 1, FT_Handle)
-            If FT_Status <> 0 Then
-                Return New ChannelResult(900 + FT_Status)
+            If FT_Status <> FT_OK Then
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_OPEN_ERROR + FT_Status)
             End If
 
             FT_Status = FT_ResetDevice(FT_Handle)
-            If FT_Status <> 0 Then
+            If FT_Status <> FT_OK Then
                 FT_Close(FT_Handle)
-                Return New ChannelResult(300 + FT_Status)
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_RESET_ERROR + FT_Status)
             End If
 
             FT_Status = FT_Purge(FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
-            If FT_Status <> 0 Then
+            If FT_Status <> FT_OK Then
                 FT_Close(FT_Handle)
-                Return New ChannelResult(400 + FT_Status)
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_PURGE_ERROR + FT_Status)
             End If
 
             FT_Status = FT_SetBaudRate(FT_Handle, 115200)
-            If FT_Status <> 0 Then
+            If FT_Status <> FT_OK Then
                 FT_Close(FT_Handle)
-                Return New ChannelResult(500 + FT_Status)
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_BAUD_ERROR + FT_Status)
             End If
 
             FT_Status = FT_SetDataCharacteristics(FT_Handle, 8, 0, 0)
-            If FT_Status <> 0 Then
+            If FT_Status <> FT_OK Then
                 FT_Close(FT_Handle)
-                Return New ChannelResult(600 + FT_Status)
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_DATACAR_ERROR + FT_Status)
             End If
 
             ' Read timeout 50 ms, write timeout 1000 ms. OpenPort sets its own after reopening.
             FT_Status = FT_SetTimeouts(FT_Handle, 50, 1000)
-            If FT_Status <> 0 Then
+            If FT_Status <> FT_OK Then
                 FT_Close(FT_Handle)
-                Return New ChannelResult(700 + FT_Status)
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_TIMEOUT_SET_ERROR + FT_Status)
             End If
 
             FT_Status = FT_Close(FT_Handle)
-            If FT_Status <> 0 Then
+            If FT_Status <> FT_OK Then
                 FT_Close(FT_Handle)
-                Return New ChannelResult(800 + FT_Status)
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_CLOSE_ERROR + FT_Status)
             End If
 
             Return New ChannelResult(FT_Status)
@@ -96,14 +96,13 @@ Namespace PlusOBDCom
         ''' </summary>
         Public Overrides Function OpenPort() As ChannelResult
 
-            FT_Status = FT_CreateDeviceInfoList(M_intDeviceCount)
-            If FT_Status <> 0 Then
-                Return New ChannelResult(100 + FT_Status)
+            FT_Status = FT_CreateDeviceInfoList(m_intDeviceCount)
+            If FT_Status <> FT_OK Then
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_CREATE_LIST_ERROR + FT_Status)
             End If
 
-            Dim strSerialNumber As String
             Dim strDescription As String
-            Dim myId As Integer, myType As Integer, isHighSpeed As Integer, myLocation As Integer
+            Dim intFlags As Integer, intType As Integer, intId As Integer, intLocId As Integer
 
             Dim i As Integer
             Dim j As Integer
@@ -114,11 +113,11 @@ Namespace PlusOBDCom
             'Get ComPort List from FT Driver
             i = 0
             j = 0
-            While (i < M_intDeviceCount)
+            While (i < m_intDeviceCount)
                 ' The driver fills these strings in place, so they must be sized before each call.
                 strNewSerialNumber = Space(16)
                 strDescription = Space(64)
-                FT_Status = FT_GetDeviceInfoDetail(i, myId, myType, isHighSpeed, myLocation, strNewSerialNumber, strDescription, FT_Handle)
+                FT_Status = FT_GetDeviceInfoDetail(i, intFlags, intType, intId, intLocId, strNewSerialNumber, strDescription, FT_Handle)
                 If FT_Status = FT_OK Then
                     If strDescription.Contains("PLUSOBD") Then
                         ' strSerialNumbers is Nothing until the first match, so its Length cannot
@@ -137,7 +136,7 @@ Namespace PlusOBDCom
             End While
 
             If strSerialNumbers Is Nothing Then
-                Return New ChannelResult(200)
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_NO_RF_USB_FOUND)
             End If
 
             For i = 0 To strSerialNumbers.Length - 1
@@ -149,7 +148,7 @@ Namespace PlusOBDCom
             Next
 
             If result Is Nothing Then
-                result = New ChannelResult(1000)
+                result = New ChannelResult(ChannelResult.chErrors.CH_FT_UNKNOWN_ERROR)
             End If
             If result.Result <> ChannelResult.chResults.OK Then
                 Return result
@@ -157,8 +156,8 @@ Namespace PlusOBDCom
 
             ' Initialize closed the device, so it is opened again for the session.
             FT_Status = FT_OpenBySerialNumber(m_strSerialNumber, 1, FT_Handle)
-            If FT_Status <> 0 Then
-                Return New ChannelResult(900 + FT_Status)
+            If FT_Status <> FT_OK Then
+                Return New ChannelResult(ChannelResult.chErrors.CH_FT_OPEN_ERROR + FT_Status)
             End If
             ' Session timeouts are 2000 ms read and 250 ms write. The returned status is not
             ' checked.
@@ -169,13 +168,10 @@ Namespace PlusOBDCom
 
         Friend Overrides Function Send(ByRef objMessage As Message, Optional ByVal intExpectedLength As Integer = 0) As Message
 
-            Dim intReadLen As Integer
+            Dim intBytesWritten As Integer
             ' The reply is a placeholder of zeros, since replies come through Monitor. Message.ToBytes
             ' adds two CRC bytes in a 501-byte buffer, so the placeholder holds at most 499.
             Dim objResponse(498) As Byte
-            Dim bolStartSet As Boolean = False
-
-            bolStartSet = False
 
             Try
 
@@ -185,29 +181,29 @@ Namespace PlusOBDCom
                     Dim bytearray() As Byte = objMessage.ToEscapedBytes()
                     ' bytearray(0) hands the start of the buffer to the driver. An empty array
                     ' throws IndexOutOfRangeException here.
-                    FT_Status = FT_Write_Bytes(FT_Handle, bytearray(0), bytearray.Length, intReadLen)
+                    FT_Status = FT_Write_Bytes(FT_Handle, bytearray(0), bytearray.Length, intBytesWritten)
                     ' A device that is not opened is reopened once and the write retried. Any
                     ' other failure throws at once.
                     If FT_Status = FT_DEVICE_NOT_OPENED Then
                         Console.WriteLine("First write failed, The time is: " & Now().ToString & "Millisecond " & Now.Millisecond)
                         FT_Status = FT_OpenBySerialNumber(m_strSerialNumber, 1, FT_Handle)
-                        If FT_Status <> 0 Then
+                        If FT_Status <> FT_OK Then
                             m_mut.ReleaseMutex()
                             Throw New CIOChannelException("Cannot open serial port.")
                         End If
-                        FT_Status = FT_Write_Bytes(FT_Handle, bytearray(0), bytearray.Length, intReadLen)
-                        If FT_Status <> 0 Then
+                        FT_Status = FT_Write_Bytes(FT_Handle, bytearray(0), bytearray.Length, intBytesWritten)
+                        If FT_Status <> FT_OK Then
                             m_mut.ReleaseMutex()
                             Console.WriteLine("Second write failed, the time is: " & Now().ToString & "Millisecond " & Now.Millisecond)
                             Throw New CIOChannelException("Cannot write to port.")
                         End If
-                    ElseIf FT_Status <> 0 Then
+                    ElseIf FT_Status <> FT_OK Then
                         Console.WriteLine("Other write failed, the time is: " & Now().ToString & "Millisecond " & Now.Millisecond)
                         m_mut.ReleaseMutex()
                         Throw New CIOChannelException("An error [" & FT_Status & "] occurred while writing to the port.")
                     End If
 
-                    If FT_Status <> 0 Then
+                    If FT_Status <> FT_OK Then
                         FT_Close(FT_Handle)
                         m_mut.ReleaseMutex()
                         Throw New CIOChannelException("An error occured while writing to the port.")
@@ -238,29 +234,27 @@ Namespace PlusOBDCom
             Dim bRet As Byte
             Dim intRetEventCount As Integer
 
-            bolStartSet = False
-
             Dim i As Integer = 0
             Try
                 While (True)
                     intRetEventCount = 0
                     FT_Status = FT_GetQueueStatus(FT_Handle, intRetEventCount)
-                    If FT_Status = 0 Then
+                    If FT_Status = FT_OK Then
                         If intRetEventCount > 0 Then
                             While True
                                 FT_Status = FT_Read_Bytes(FT_Handle, bRet, 1, intReadLen)
                                 'Reopen the connection if the device is no longer open
                                 If FT_Status = FT_DEVICE_NOT_OPENED Then
                                     FT_Status = FT_OpenBySerialNumber(m_strSerialNumber, 1, FT_Handle)
-                                    If FT_Status <> 0 Then
+                                    If FT_Status <> FT_OK Then
                                         Throw New CIOChannelException("Cannot open serial port.")
                                     End If
                                     FT_Status = FT_Read_Bytes(FT_Handle, bRet, 1, intReadLen)
-                                    If FT_Status <> 0 Then
+                                    If FT_Status <> FT_OK Then
                                         Throw New CIOChannelException("Cannot write to port.")
                                     End If
 
-                                ElseIf FT_Status <> 0 Then
+                                ElseIf FT_Status <> FT_OK Then
                                     Throw New CIOChannelException("An error [" & FT_Status & "] occurred while reading port.")
                                 End If
                                 ' A read that timed out brings no byte, and bRet still holds the last one.
@@ -269,14 +263,14 @@ Namespace PlusOBDCom
                                 ' A new start byte drops any partial frame and restarts at index
                                 ' 0. It also sets the read timeout to 50 ms, which stays in force
                                 ' afterwards.
-                                If bRet = 2 Then
+                                If bRet = STX Then
                                     i = 0
                                     objResponse(i) = bRet
                                     bolStartSet = True
                                     FT_SetTimeouts(FT_Handle, 50, 250)
                                     i += 1
 
-                                ElseIf bRet = 3 Then
+                                ElseIf bRet = ETX Then
                                     If bolStartSet Then
                                         objResponse(i) = bRet
                                         ' Trims the buffer to the frame, markers included.
@@ -318,12 +312,12 @@ Namespace PlusOBDCom
         ''' throwing.
         ''' </summary>
         Friend Overrides Sub Write(ByRef objMessage As Message)
-            Dim intReadLen As Integer
+            Dim intBytesWritten As Integer
             ' Code page 1252 maps each character to one byte, so the string length equals the byte
             ' count passed to the driver.
             Dim strSendMessage As String = ByteArrayToStr(objMessage.ToEscapedBytes())
-            FT_Status = FT_Write_String(FT_Handle, strSendMessage, strSendMessage.Length, intReadLen)
-            If FT_Status <> 0 Then
+            FT_Status = FT_Write_String(FT_Handle, strSendMessage, strSendMessage.Length, intBytesWritten)
+            If FT_Status <> FT_OK Then
                 FT_Close(FT_Handle)
                 Throw New CIOChannelException("Unable to write to port.")
             End If
@@ -331,7 +325,7 @@ Namespace PlusOBDCom
 
         Public Overrides Function ClosePort() As Integer
             FT_Status = FT_Close(FT_Handle)
-            If FT_Status <> 0 Then
+            If FT_Status <> FT_OK Then
                 Return -1
             End If
             Return 0
@@ -340,7 +334,7 @@ Namespace PlusOBDCom
         Public Overrides Sub Dispose()
             Try
                 FT_Status = FT_Close(FT_Handle)
-                If FT_Status <> 0 Then
+                If FT_Status <> FT_OK Then
                     Console.WriteLine("Cannot close the device")
                 Else
                     Console.WriteLine("Close was successful")

@@ -45,7 +45,7 @@ Public Class RS232Com
                             While (x < intBytesRead)
                                 ' And binds tighter than OrElse, so this reads as: start byte
                                 ' 0x02, or end byte 0x03 only once a start byte has been seen.
-                                If m_Rs232.InputStream(x) = &H2S OrElse m_Rs232.InputStream(x) = &H3S And blnFrameDone Then
+                                If m_Rs232.InputStream(x) = STX OrElse m_Rs232.InputStream(x) = ETX And blnFrameDone Then
                                     Exit While
                                 End If
                                 x = x + 1
@@ -54,7 +54,7 @@ Public Class RS232Com
                                     Exit While
                                 End If
                             End While
-                            If m_Rs232.InputStream(x) = &H2S Then
+                            If m_Rs232.InputStream(x) = STX Then
                                 ' A start byte resets the offset, so anything received before 0x02
                                 ' is dropped from the frame.
                                 intOffset = 0
@@ -69,7 +69,7 @@ Public Class RS232Com
                                 ' later SendBytearray reads with it.
                                 m_Rs232.Timeout = 50
                                 ' This is the end of the frame
-                            ElseIf m_Rs232.InputStream(x) = &H3S Then
+                            ElseIf m_Rs232.InputStream(x) = ETX Then
                                 EnsureFrameCapacity(bytReceived, intOffset, m_Rs232.InputStream.Length)
                                 Array.Copy(m_Rs232.InputStream, 0, bytReceived, intOffset, m_Rs232.InputStream.Length)
                                 If x > 0 Then
@@ -93,7 +93,7 @@ Public Class RS232Com
                         End If
 
                     ' An end byte before any start byte does not end the frame.
-                    Loop While Not blnFrameDone OrElse intOffset <= 0 OrElse bytReceived(intOffset - 1) <> &H3S
+                    Loop While Not blnFrameDone OrElse intOffset <= 0 OrElse bytReceived(intOffset - 1) <> ETX
                     ReDim Preserve bytReceived(intOffset - 1)
                     m_mut.ReleaseMutex() 'Finish; release exclusive access.
                 End If
@@ -143,7 +143,6 @@ Public Class RS232Com
     ''' Takes no lock. An empty array skips the write and only reads.
     ''' </summary>
     Public Function SendBytearray(ByVal bytSend() As Byte, ByVal intExpectedLength As Integer) As Byte()
-        Dim bytReturn(1) As Byte
         Try
             Dim intByteCount As Integer
             Try
@@ -169,9 +168,9 @@ Public Class RS232Com
     Public Overrides Function OpenPort() As Channel.ChannelResult
         If Not m_Rs232.IsOpen Then
             m_Rs232.Open()
-            Return New Channel.ChannelResult(0)
+            Return New Channel.ChannelResult(Channel.ChannelResult.chErrors.CH_RS232_OPEN_OK)
         Else
-            Return New Channel.ChannelResult(10000)
+            Return New Channel.ChannelResult(Channel.ChannelResult.chErrors.CH_RS232_OPEN_NOT_OK)
         End If
     End Function
 
@@ -190,7 +189,6 @@ Public Class RS232Com
     Private Function SetComPort(ByRef objMessage As Message, ByVal intExpectedLength As Integer) As Boolean
         Dim objFoundPort As String
         Dim intByteCount As Integer
-        Dim bytReceived(5) As Char
         Try
             Dim objQueue As Queue = GetCOMPorts()
             Do Until objQueue.Count <= 0
