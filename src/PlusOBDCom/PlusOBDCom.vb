@@ -15,8 +15,7 @@ Public Class PlusOBDCom
 #Region " DATA TYPES "
 
     ''' <summary>
-    ''' Module numbers go at index 10 of module frames. The literal 2, 3 and 4 bytes written there
-    ''' by the command methods are OBD, GUI and GP from this enum.
+    ''' Module numbers go at index 10 of module frames.
     ''' </summary>
     Friend Enum MODULE_TYPES As Integer
         OBDp_MAIN_MODULE = 0    'THE BOARD MUST BE CONSIDERED AS A MODULE TO SEND COMMANDS TO IT
@@ -123,7 +122,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 2)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_OBD_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             Position = AddByte(bytMessage, Position, 5)
             Position = AddByte(bytMessage, Position, 5)
@@ -155,7 +154,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             Position = AddByte(bytMessage, Position, 11)
             Position = AddByte(bytMessage, Position, 13)
@@ -190,7 +189,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             Position = AddByte(bytMessage, Position, 4)
             AddByte(bytMessage, Position, 12)
@@ -215,7 +214,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 3)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GUI_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             ' Remember where the length byte sits. It is recomputed once the last byte is known:
             ' here the frame ends at 14, and 14 - 9 = 5.
@@ -247,7 +246,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 3)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GUI_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             LengthPos = Position
             Position = AddByte(bytMessage, Position, 5)
@@ -284,7 +283,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             LengthPos = Position
             Position = AddByte(bytMessage, Position, 5)
@@ -319,7 +318,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             LengthPos = Position
             Position = AddByte(bytMessage, Position, 5)
@@ -359,7 +358,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             LengthPos = Position
             Position = AddByte(bytMessage, Position, 5)
@@ -387,7 +386,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim objReceived As Message
-        Dim LengthPos As Integer
         Dim objSettingsResponse As SetSettingsResponse
         Dim FactoryResult As Boolean
         Dim DistributorResult As Boolean
@@ -419,7 +417,7 @@ Public Class PlusOBDCom
                     'Salvo la posizione attuale.. perchè potrei scartare la spostazione
                     LatestSettingsPos = Position
 
-                    Select Case objSetting.GetsettingsType
+                    Select Case objSetting.GetSettingsType
                         ' Minutes are sent as seconds, 16 bits big-endian. For example, 5 minutes
                         ' becomes 300, sent as &H01 &H2C. Above 1092 minutes the product exceeds
                         ' 65535 and the masks drop the high bits.
@@ -428,35 +426,35 @@ Public Class PlusOBDCom
                         'Convert it to seconds
                         Secs = Secs * 60
                         'Aggiungo il tipo
-                        Position = AddByte(bytMessage, Position, &H5)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_AUTO_PAUSE_TIMER)
                         'Aggiungo il contenuto
                         Position = AddByte(bytMessage, Position, (Secs >> 8) And 255)
                         Position = AddByte(bytMessage, Position, Secs And 255)
 
                         Case O400SettingType.S_DAILY_CHECK_ON
-                            Position = AddByte(bytMessage, Position, &H1)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_DAILY_CHECK_ON)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                         Case O400SettingType.S_NOX_OPTION
-                            Position = AddByte(bytMessage, Position, &H0)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_NOX_OPTION)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
                         Case O400SettingType.S_P5_PUMP_OFF
-                            Position = AddByte(bytMessage, Position, &H4)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_P5_PUMP_OFF)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                         Case O400SettingType.S_SHOW_PEF_IN_P5
-                            Position = AddByte(bytMessage, Position, CByte(2))
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_SHOW_PEF_IN_P5)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                         Case O400SettingType.S_VEHICLE_DATA_ON_PRINTOUT
-                            Position = AddByte(bytMessage, Position, CByte(3))
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_VEHICLE_DATA_ON_PRINTOUT)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
                         ' In this overload lambda is five single bytes taken from elements 0 to 4
                         ' of the value, which must have at least five elements. The DataTable
                         ' overload sends the same id with 16-bit scaled values instead.
                         Case O400SettingType.S_LAMBDA
                             'Lambda Warning Level
-                            Position = AddByte(bytMessage, Position, &H7)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_LAMBDA)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue(0)))
                             'Lambda Error Level
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue(1)))
@@ -467,56 +465,56 @@ Public Class PlusOBDCom
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue(4)))
 
                         Case O400SettingType.S_O2_WARNING_LEVEL
-                            Position = AddByte(bytMessage, Position, &H8)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_O2_WARNING_LEVEL)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
                         Case O400SettingType.S_O2_ERROR_LEVEL
-                            Position = AddByte(bytMessage, Position, &H9)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_O2_ERROR_LEVEL)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
                         Case O400SettingType.S_LAMBDA_AS_AFR
-                            Position = AddByte(bytMessage, Position, &HF)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_LAMBDA_AS_AFR)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
                         Case O400SettingType.S_ACTIVE_GASES
-                            Position = AddByte(bytMessage, Position, &HE)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_ACTIVE_GASES)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
                         ' The value must be a Byte array. It is copied whole after the id, with no
                         ' length prefix.
                         Case O400SettingType.S_STD_GAS
-                            Position = AddByte(bytMessage, Position, &HB)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_STD_GAS)
                             Array.Copy(objSetting.GetSettingsValue, 0, bytMessage, Position, objSetting.GetSettingsValue.Length)
                             Position += objSetting.GetSettingsValue.Length
                         Case O400SettingType.S_LPG_GAS
-                            Position = AddByte(bytMessage, Position, &HC)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_LPG_GAS)
                             Array.Copy(objSetting.GetSettingsValue, 0, bytMessage, Position, objSetting.GetSettingsValue.Length)
                             Position += objSetting.GetSettingsValue.Length
                         Case O400SettingType.S_CNG_GAS
-                            Position = AddByte(bytMessage, Position, &HD)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_CNG_GAS)
                             Array.Copy(objSetting.GetSettingsValue, 0, bytMessage, Position, objSetting.GetSettingsValue.Length)
                             Position += objSetting.GetSettingsValue.Length
                         Case O400SettingType.S_LEAK_HC_CHECK_BEHAVIOUR
-                            Position = AddByte(bytMessage, Position, &H10)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_LEAK_HC_CHECK_BEHAVIOUR)
                             Array.Copy(objSetting.GetSettingsValue, 0, bytMessage, Position, objSetting.GetSettingsValue.Length)
                             Position += objSetting.GetSettingsValue.Length
                         Case O400SettingType.S_CALIB_LOCK
-                            Position = AddByte(bytMessage, Position, &H11)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_CALIB_LOCK)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
                     ' 16 bits big-endian. Codes above 65535 lose their high bits through the
                     ' masks.
                     Case O400SettingType.S_CALIB_LOCK_CODE
                         Dim Code As Integer = CInt(objSetting.GetSettingsValue)
                         'Aggiungo il tipo
-                        Position = AddByte(bytMessage, Position, 18)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_CALIB_LOCK_CODE)
                         'Aggiungo il contenuto
                         Position = AddByte(bytMessage, Position, (Code >> 8) And 255)
                         Position = AddByte(bytMessage, Position, Code And 255)
                     Case O400SettingType.S_APPROVAL_SETTINGS
-                        Position = AddByte(bytMessage, Position, &H13)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_APPROVAL_SETTINGS)
                         Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                     ' Id 238 is always followed by exactly 24 bytes. Up to 22 encoded characters
                     ' are copied and zeros pad the rest, so at least two trailing zeros are sent.
                     ' "ABC" gives 3 bytes and 21 zeros.
                     Case O400SettingType.S_SETTINGS_FILE
-                        Position = AddByte(bytMessage, Position, 238)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_SETTINGS_FILE)
                         Dim FileName() As Byte = StrToByteArray(CStr(objSetting.GetSettingsValue))
                         Dim FileNameLen As Integer = 0
                         For Each AA In FileName
@@ -530,46 +528,46 @@ Public Class PlusOBDCom
                         End While
 
                     Case O400SettingType.S_PRINTOUTS
-                        Position = AddByte(bytMessage, Position, &H14)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_PRINTOUTS)
                         Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                     Case O400SettingType.S_ACC_TEST
-                        Position = AddByte(bytMessage, Position, &H15)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_ACC_TEST)
                         Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                     ' The value is a Byte array appended as is. The DataTable overload instead
                     ' adds a column index, an offset, a length and a terminator.
                     Case O400SettingType.S_ACC_TEST_SEQUENCE
-                        Position = AddByte(bytMessage, Position, &H16)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_ACC_TEST_SEQUENCE)
                         Dim bytSub() As Byte = CType(objSetting.GetSettingsValue, Byte())
                         For Each A As Byte In bytSub
                             Position = AddByte(bytMessage, Position, A)
                         Next
 
                     Case O400SettingType.S_VACUUM_LEVEL
-                        Position = AddByte(bytMessage, Position, 23)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_VACUUM_LEVEL)
                         Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                     Case O400SettingType.S_INDIA
-                        Position = AddByte(bytMessage, Position, &H18)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_INDIA)
                         Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                     Case O400SettingType.S_KOREA
-                        Position = AddByte(bytMessage, Position, &H19)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_KOREA)
                         Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                     ' 16 bits big-endian, like the calibration lock code.
                     Case O400SettingType.S_CALIBRATION_DAYS
                             Dim CalibDays As Integer = CInt(objSetting.GetSettingsValue)
                             'Aggiungo il tipo
-                            Position = AddByte(bytMessage, Position, 26)
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_CALIBRATION_DAYS)
                             'Aggiungo il contenuto
                             Position = AddByte(bytMessage, Position, (CalibDays >> 8) And 255)
                             Position = AddByte(bytMessage, Position, CalibDays And 255)
 
                         Case O400SettingType.S_PRINT_COCORR
 
-                            Position = AddByte(bytMessage, Position, CByte(27))
+                            Position = AddByte(bytMessage, Position, O400SettingType.S_PRINT_COCORR)
                             Position = AddByte(bytMessage, Position, CByte(objSetting.GetSettingsValue))
 
                         Case Else
@@ -591,7 +589,7 @@ Public Class PlusOBDCom
                 ' frames sent.
                 If Position > 120 OrElse bolRewound Then
 
-                    AddByte(bytMessage, Position, &HEF)
+                    AddByte(bytMessage, Position, O400SettingType.S_NO_MORE_SETTINGS)
                     ReDim Preserve bytMessage(0 To Position)
 
                     objSent = New Message(bytMessage, False)
@@ -611,7 +609,7 @@ Public Class PlusOBDCom
 
             ' The last frame is always sent, even when no records are left. With an empty queue it
             ' is just the header, the command and &HEF, 12 bytes.
-            AddByte(bytMessage, Position, &HEF)
+            AddByte(bytMessage, Position, O400SettingType.S_NO_MORE_SETTINGS)
             ReDim Preserve bytMessage(0 To Position)
 
             objSent = New Message(bytMessage, False)
@@ -668,28 +666,28 @@ Public Class PlusOBDCom
                         'Convert it to seconds
                         Secs = Secs * 60
                         'Aggiungo il tipo
-                        Position = AddByte(bytMessage, Position, &H5)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_AUTO_PAUSE_TIMER)
                         'Aggiungo il contenuto
                         Position = AddByte(bytMessage, Position, (Secs >> 8) And 255)
                         Position = AddByte(bytMessage, Position, Secs And 255)
 
                     Case O400SettingType.S_DAILY_CHECK_ON
-                        Position = AddByte(bytMessage, Position, &H1)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_DAILY_CHECK_ON)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_NOX_OPTION
-                        Position = AddByte(bytMessage, Position, &H0)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_NOX_OPTION)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_P5_PUMP_OFF
-                        Position = AddByte(bytMessage, Position, &H4)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_P5_PUMP_OFF)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
                     Case O400SettingType.S_SHOW_PEF_IN_P5
-                        Position = AddByte(bytMessage, Position, CByte(2))
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_SHOW_PEF_IN_P5)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_VEHICLE_DATA_ON_PRINTOUT
-                        Position = AddByte(bytMessage, Position, CByte(3))
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_VEHICLE_DATA_ON_PRINTOUT)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
 
@@ -699,7 +697,7 @@ Public Class PlusOBDCom
                         ' "1|1.05|0.97" gives 1, &H00 &H69, &H00 &H61.
                         Dim AllValues() As String = CStr((ROW.Item(STR_VALUE))).Split(CChar("|"))
                         'Lambda Warning Level
-                        Position = AddByte(bytMessage, Position, &H7)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_LAMBDA)
                         Position = AddByte(bytMessage, Position, CByte(AllValues(0)))
 
 
@@ -741,20 +739,20 @@ Public Class PlusOBDCom
 
 
                     Case O400SettingType.S_O2_WARNING_LEVEL
-                        Position = AddByte(bytMessage, Position, &H8)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_O2_WARNING_LEVEL)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
                     Case O400SettingType.S_O2_ERROR_LEVEL
-                        Position = AddByte(bytMessage, Position, &H9)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_O2_ERROR_LEVEL)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
                     Case O400SettingType.S_LAMBDA_AS_AFR
-                        Position = AddByte(bytMessage, Position, &HF)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_LAMBDA_AS_AFR)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
                     Case O400SettingType.S_ACTIVE_GASES
                         ' Each "|" field sets one bit, in order, when it is nonzero. For example,
                         ' "1|0|1" gives 1 + 4 = 5. A nonzero ninth field pushes the sum past a
                         ' Byte and raises OverflowException.
                         Dim AllValues() As String = CStr((ROW.Item(STR_VALUE))).Split(CChar("|"))
-                        Position = AddByte(bytMessage, Position, &HE)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_ACTIVE_GASES)
                         Dim iGAs As Integer = 1
                         Dim GASB As Byte = 0
                         For Each G As String In AllValues
@@ -767,9 +765,8 @@ Public Class PlusOBDCom
 
                     Case O400SettingType.S_STD_GAS, O400SettingType.S_LPG_GAS, O400SettingType.S_CNG_GAS
                         Dim AllValues() As String = CStr((ROW.Item(STR_VALUE))).Split(CChar("|"))
-                        ' The setting's own enum value is written as the record id. These members
-                        ' must therefore carry the wire ids that the queue overload writes
-                        ' literally (&HB, &HC, &HD). A zero byte follows the id.
+                        ' The setting's own enum value is written as the record id, as in the
+                        ' queue overload. A zero byte follows the id.
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_SETTINGS)))
 
                         Position = AddByte(bytMessage, Position, 0)
@@ -821,29 +818,29 @@ Public Class PlusOBDCom
                     Case O400SettingType.S_LEAK_HC_CHECK_BEHAVIOUR
                         Dim AllValues() As String = CStr((ROW.Item(STR_VALUE))).Split(CChar("|"))
                         'blocco_prova_perdite_co2
-                        Position = AddByte(bytMessage, Position, &H10)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_LEAK_HC_CHECK_BEHAVIOUR)
                         'pref_choice
                         Position = AddByte(bytMessage, Position, CByte(AllValues(0)))
                         Position = AddByte(bytMessage, Position, CByte(AllValues(1)))
 
 
                     Case O400SettingType.S_CALIB_LOCK
-                        Position = AddByte(bytMessage, Position, &H11)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_CALIB_LOCK)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_CALIB_LOCK_CODE
                         Dim Code As Integer = CInt(ROW.Item(STR_VALUE))
-                        Position = AddByte(bytMessage, Position, 18)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_CALIB_LOCK_CODE)
                         Position = AddByte(bytMessage, Position, (Code >> 8) And 255)
                         Position = AddByte(bytMessage, Position, Code And 255)
 
                     Case O400SettingType.S_APPROVAL_SETTINGS
-                        Position = AddByte(bytMessage, Position, &H13)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_APPROVAL_SETTINGS)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_SETTINGS_FILE
                         ' Same 24-byte file name layout as the queue overload.
-                        Position = AddByte(bytMessage, Position, 238)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_SETTINGS_FILE)
                         Dim FileName() As Byte = StrToByteArray(CStr(ROW.Item(STR_VALUE)))
                         Dim FileNameLen As Integer = 0
                         For Each AA In FileName
@@ -857,11 +854,11 @@ Public Class PlusOBDCom
                         End While
 
                     Case O400SettingType.S_PRINTOUTS
-                        Position = AddByte(bytMessage, Position, &H14)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_PRINTOUTS)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_ACC_TEST
-                        Position = AddByte(bytMessage, Position, &H15)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_ACC_TEST)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_ACC_TEST_SEQUENCE
@@ -869,8 +866,7 @@ Public Class PlusOBDCom
                         ' rows from 0, a 16-bit offset, a length byte, up to 150 text bytes, and a
                         ' zero terminator. For example, a first row "AB" gives &H16, 0, 0, 0, 3,
                         ' "A", "B", 0, and the next row's offset is 3.
-                        Position = AddByte(bytMessage, Position, &H16)
-                        Dim bytSub(200) As Byte
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_ACC_TEST_SEQUENCE)
 
                         Position = AddByte(bytMessage, Position, ColumnCounter)
 
@@ -895,24 +891,24 @@ Public Class PlusOBDCom
                         ColumnCounter += 1
 
                     Case O400SettingType.S_VACUUM_LEVEL
-                        Position = AddByte(bytMessage, Position, 23)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_VACUUM_LEVEL)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_INDIA
 
-                        Position = AddByte(bytMessage, Position, &H18)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_INDIA)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_KOREA
 
-                        Position = AddByte(bytMessage, Position, &H19)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_KOREA)
                         Position = AddByte(bytMessage, Position, CByte(ROW.Item(STR_VALUE)))
 
                     Case O400SettingType.S_CALIBRATION_DAYS
 
                         Dim CalibDays As Integer = CInt(ROW.Item(STR_VALUE))
                         'Aggiungo il tipo
-                        Position = AddByte(bytMessage, Position, 26)
+                        Position = AddByte(bytMessage, Position, O400SettingType.S_CALIBRATION_DAYS)
                         'Aggiungo il contenuto
                         Position = AddByte(bytMessage, Position, (CalibDays >> 8) And 255)
                         Position = AddByte(bytMessage, Position, CalibDays And 255)
@@ -922,7 +918,7 @@ Public Class PlusOBDCom
 
             Next
 
-            AddByte(bytMessage, Position, &HEF)
+            AddByte(bytMessage, Position, O400SettingType.S_NO_MORE_SETTINGS)
             ReDim Preserve bytMessage(0 To Position)
 
             objSent = New Message(bytMessage, False)
@@ -953,8 +949,6 @@ Public Class PlusOBDCom
     Public Sub SetPreProcessedSettings(ByVal datSettings As DataTable)
         Dim bytMessage(400) As Byte
         Dim Position As Integer = 0
-        Dim BitCount As Integer = 0
-        Dim ColumnCounter As Byte = 0
         Dim objSent As Message
         Dim objReceived As Message
         Dim objSettingsResponse As SetSettingsResponse
@@ -972,7 +966,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             MyLenPosition = Position
             Position = AddByte(bytMessage, Position, 5)
@@ -1006,7 +1000,7 @@ Public Class PlusOBDCom
                                 Position = AddByte(bytMessage, Position, A)
                             Next
                         Else
-                            AddByte(bytMessage, Position, &HEF)
+                            AddByte(bytMessage, Position, O400SettingType.S_NO_MORE_SETTINGS)
                             bytMessage(MyLenPosition) = Position - 9
                             ReDim Preserve bytMessage(0 To Position)
 
@@ -1031,7 +1025,7 @@ Public Class PlusOBDCom
 
             Next
 
-            AddByte(bytMessage, Position, &HEF)
+            AddByte(bytMessage, Position, O400SettingType.S_NO_MORE_SETTINGS)
             ' Position is on the &HEF terminator here, so the length counts it.
             bytMessage(MyLenPosition) = Position - 9
 
@@ -1185,8 +1179,7 @@ Public Class PlusOBDCom
         Dim bytPayload() As Byte
 
 
-        Dim Result As TestData
-        Dim Test_T As TestData
+        Dim objTest As TestData
 
         Try
             bytMessage(Position) = GetDestinationType() : Position += 1
@@ -1213,26 +1206,25 @@ Public Class PlusOBDCom
             ' The payload is parsed once generically to read validity and test type, then again
             ' with the matching class. When it is invalid or of an unlisted type, the generic
             ' object is returned.
-            Test_T = New TempTestData(bytPayload)
+            objTest = New TempTestData(bytPayload)
 
-            If Test_T.CheckValidity = O400TestDataValidity.DS_V_OK Then
-                Select Case Test_T.GetTestType
+            If objTest.CheckValidity = O400TestDataValidity.DS_V_OK Then
+                Select Case objTest.GetTestType
                     Case O400TestDataTypes.DS_HI_LO
-                        Test_T = New HiLoTestData(bytPayload)
+                        objTest = New HiLoTestData(bytPayload)
                     Case O400TestDataTypes.DS_STANDARD_GAS
-                        Test_T = New GasTestData(bytPayload)
+                        objTest = New GasTestData(bytPayload)
                     Case O400TestDataTypes.DS_STANDARD_SMOKE
-                        Test_T = New SmokeTestData(bytPayload)
+                        objTest = New SmokeTestData(bytPayload)
                     Case O400TestDataTypes.DS_ACCELERATION
-                        Test_T = New AccelerationTestData(bytPayload)
+                        objTest = New AccelerationTestData(bytPayload)
                 End Select
             End If
 
         Catch ex As Exception
             Throw ex
         End Try
-        Result = Test_T
-        Return Result
+        Return objTest
     End Function
 
     Public Function EraseTests(ByVal Test As Integer, Optional ByVal EraseAll As Boolean = False) As BooleanResponse
@@ -1240,7 +1232,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim objReceived As Message
-        Dim Result As BooleanResponse
         Dim response As BooleanResponse
 
         Try
@@ -1266,8 +1257,7 @@ Public Class PlusOBDCom
             Throw ex
         End Try
 
-        Result = response
-        Return Result
+        Return response
 
     End Function
 
@@ -1278,8 +1268,7 @@ Public Class PlusOBDCom
         Dim objReceived As Message
 
         Dim bytPayload() As Byte
-        Dim TestgDATA As VehicleDataDefines
-        Dim Result As VehicleDataDefines
+        Dim objDefines As VehicleDataDefines
 
         Try
             bytMessage(Position) = GetDestinationType() : Position += 1
@@ -1292,14 +1281,13 @@ Public Class PlusOBDCom
             objReceived = Me.Send(objSent)
             bytPayload = objReceived.ToBytes
 
-            TestgDATA = New VehicleDataDefines(bytPayload)
+            objDefines = New VehicleDataDefines(bytPayload)
 
         Catch ex As Exception
             Throw ex
         End Try
 
-        Result = TestgDATA
-        Return Result
+        Return objDefines
     End Function
 
     Public Function LockSettings(ByVal bytSettings As Byte) As BooleanResponse
@@ -1403,7 +1391,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim Received As Message
-        Dim Result() As Byte
 
         Try
             bytMessage(Position) = GetDestinationType() : Position += 1
@@ -1422,8 +1409,7 @@ Public Class PlusOBDCom
         End Try
 
 
-        Result = Received.ToBytes
-        Return Result
+        Return Received.ToBytes
     End Function
 
     Public Function GetUnlockCode() As Long
@@ -1470,7 +1456,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim Received As Message
-        Dim ReturnBytes() As Byte
 
 
         Try
@@ -1494,8 +1479,7 @@ Public Class PlusOBDCom
         Catch ex As Exception
             Throw ex
         End Try
-        ReturnBytes = Received.ToBytes
-        Return ReturnBytes
+        Return Received.ToBytes
 
     End Function
 
@@ -1504,7 +1488,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim Received As Message
-        Dim Result() As Byte
 
         Try
             bytMessage(Position) = GetDestinationType() : Position += 1
@@ -1518,8 +1501,7 @@ Public Class PlusOBDCom
         Catch ex As Exception
             Throw ex
         End Try
-        Result = Received.ToBytes
-        Return Result
+        Return Received.ToBytes
 
     End Function
 
@@ -1530,7 +1512,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim Received As Message
-        Dim Result() As Byte
 
         Try
             bytMessage(Position) = GetDestinationType() : Position += 1
@@ -1549,8 +1530,7 @@ Public Class PlusOBDCom
         Catch ex As Exception
             Throw ex
         End Try
-        Result = Received.ToBytes
-        Return Result
+        Return Received.ToBytes
     End Function
 
     Public Function SetLanguageString(ByVal hshStringData As Hashtable) As Byte()
@@ -1560,7 +1540,6 @@ Public Class PlusOBDCom
 
         Dim objSent As Message
         Dim Received As Message
-        Dim Result() As Byte
         Dim bytString() As Byte
 
         Try
@@ -1598,8 +1577,7 @@ Public Class PlusOBDCom
             Throw ex
         End Try
 
-        Result = Received.ToBytes
-        Return Result
+        Return Received.ToBytes
     End Function
 
     ' *********CAUTION****************
@@ -1618,7 +1596,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 3)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GUI_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             Position = AddByte(bytMessage, Position, 5)
             Position = AddByte(bytMessage, Position, 5)
@@ -1642,7 +1620,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 3)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GUI_MODULE)
             Position = AddByte(bytMessage, Position, 255)
             Position = AddByte(bytMessage, Position, 5)
             Position = AddByte(bytMessage, Position, 5)
@@ -1730,7 +1708,7 @@ Public Class PlusOBDCom
             Position += AddDestinationAddress(bytMessage, Position)
             bytMessage(Position) = GetSourceType : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, &HFF)
             LenP = Position
             Position = AddByte(bytMessage, Position, 11 + Length)
@@ -1767,7 +1745,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim objReceived As Message
-        Dim i As Integer = 0
 
         Try
             bytMessage(Position) = GetDestinationType()
@@ -1776,7 +1753,7 @@ Public Class PlusOBDCom
             bytMessage(Position) = GetSourceType
             Position += 1
             Position = Position + AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, &HFF)
             Dim LenP As Integer = Position
             ' The placeholder is always overwritten. The frame ends at index 17, so 8 is sent
@@ -1805,7 +1782,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim objReceived As Message
-        Dim i As Integer = 0
 
         Try
             bytMessage(Position) = GetDestinationType()
@@ -1814,7 +1790,7 @@ Public Class PlusOBDCom
             bytMessage(Position) = GetSourceType
             Position += 1
             Position = Position + AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 3)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GUI_MODULE)
             Position = AddByte(bytMessage, Position, &HFF)
             Dim LenP As Integer = Position
             Position = AddByte(bytMessage, Position, 11)
@@ -1849,7 +1825,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim objReceived As Message
-        Dim i As Integer = 0
 
         Try
             bytMessage(Position) = GetDestinationType()
@@ -1858,7 +1833,7 @@ Public Class PlusOBDCom
             bytMessage(Position) = GetSourceType
             Position += 1
             Position = Position + AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, &HFF)
             Dim LenP As Integer = Position
             Position = AddByte(bytMessage, Position, 11)
@@ -1883,7 +1858,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim objReceived As Message
-        Dim i As Integer = 0
 
         Try
             bytMessage(Position) = GetDestinationType()
@@ -1892,7 +1866,7 @@ Public Class PlusOBDCom
             bytMessage(Position) = GetSourceType
             Position += 1
             Position = Position + AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, &HFF)
             Dim LenP As Integer = Position
             Position = AddByte(bytMessage, Position, 11)
@@ -1918,7 +1892,6 @@ Public Class PlusOBDCom
         Dim Position As Integer = 0
         Dim objSent As Message
         Dim objReceived As Message
-        Dim i As Integer = 0
 
         Try
             bytMessage(Position) = GetDestinationType()
@@ -1927,7 +1900,7 @@ Public Class PlusOBDCom
             bytMessage(Position) = GetSourceType
             Position += 1
             Position = Position + AddSourceAddress(bytMessage, Position)
-            Position = AddByte(bytMessage, Position, 4)
+            Position = AddByte(bytMessage, Position, MODULE_TYPES.OBDp_GP_MODULE)
             Position = AddByte(bytMessage, Position, &HFF)
             Dim LenP As Integer = Position
             Position = AddByte(bytMessage, Position, 11)
@@ -1978,14 +1951,12 @@ Public Class PlusOBDCom
     ''' </summary>
     Private Shared Function StrToByteArray(ByVal str As String) As Byte()
         Dim objEncode As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
-        Dim bytReturn() As Byte = objEncode.GetBytes(str)
-        Return bytReturn
+        Return objEncode.GetBytes(str)
     End Function
 
     Private Shared Function ByteArrayToStr(ByVal bty() As Byte) As String
         Dim objEncode As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
-        Dim strReturn As String = objEncode.GetString(bty)
-        Return strReturn
+        Return objEncode.GetString(bty)
     End Function
 
     ''' <summary>
