@@ -257,39 +257,39 @@ Public Class AllSettings
           m_SettingsData.Printouts = InData(index)
           index += 1
 
-        Case &H15  'Number Of Accidental Sequences
+        Case &H15  'Number Of Acceleration Sequences
           index += 1
           m_SettingsData.AccSequenceCount = InData(index)
           index += 1
 
         ' Layout: a two-byte address, one length byte, then that many data bytes decoded as code
         ' page 1252.
-        Case &H16 'Accidental Mode Sequence
+        Case &H16 'Acceleration Mode Sequence
           index += 1
-          Dim slm As ACC_SEQUENCE
-          slm.Address = (InData(index) * 256 + InData(index + 1))
+          Dim Sequence As ACC_SEQUENCE
+          Sequence.Address = (InData(index) * 256 + InData(index + 1))
           index += 2
-          slm.Length = InData(index)
+          Sequence.Length = InData(index)
           index += 1
           ' A length over 201 makes Array.Copy throw. A length of zero leaves an empty array and
           ' an empty string.
           Dim MsgBuf(200) As Byte
-          Array.Copy(InData, index, MsgBuf, 0, slm.Length)
-          ReDim Preserve MsgBuf(0 To slm.Length - 1)
-          slm.Data = ByteArrayToStr(MsgBuf)
-          index += slm.Length
+          Array.Copy(InData, index, MsgBuf, 0, Sequence.Length)
+          ReDim Preserve MsgBuf(0 To Sequence.Length - 1)
+          Sequence.Data = ByteArrayToStr(MsgBuf)
+          index += Sequence.Length
           ' Only the first five entries are stored. Further ones are consumed and dropped.
           Select Case m_AccSequences
             Case 0
-              m_SettingsData.AccSequence1 = slm
+              m_SettingsData.AccSequence1 = Sequence
             Case 1
-              m_SettingsData.AccSequence2 = slm
+              m_SettingsData.AccSequence2 = Sequence
             Case 2
-              m_SettingsData.AccSequence3 = slm
+              m_SettingsData.AccSequence3 = Sequence
             Case 3
-              m_SettingsData.AccSequence4 = slm
+              m_SettingsData.AccSequence4 = Sequence
             Case 4
-              m_SettingsData.AccSequence5 = slm
+              m_SettingsData.AccSequence5 = Sequence
           End Select
           m_AccSequences += 1
 

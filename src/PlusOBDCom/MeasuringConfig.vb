@@ -4,7 +4,7 @@ Namespace PlusOBDCom
 ''' Decodes the active gas configuration from a fixed 16-byte payload after the status block.
 ''' </summary>
 Public Class MeasuringConfig
-  Private m_GurrentGasTypeData As GAS_TYPE_DATA
+  Private m_CurrentGasTypeData As GAS_TYPE_DATA
   Private m_StatusBlock As StatusBlock
 
   ''' <summary>
@@ -25,7 +25,7 @@ Public Class MeasuringConfig
   Public Sub New(ByVal InData() As Byte)
     Dim index As Integer
 
-    m_GurrentGasTypeData = New GAS_TYPE_DATA
+    m_CurrentGasTypeData = New GAS_TYPE_DATA
 
     index = 11
     m_StatusBlock = New StatusBlock(InData, index)
@@ -33,16 +33,16 @@ Public Class MeasuringConfig
     index += (InData(11) + 1)
 
     ' Lambda limits, HcFactor, AFR and Kfactor are scaled by 100. Hcv and Ocv are scaled by 10000.
-    m_GurrentGasTypeData.LambdaMax = ((InData(index) * 256 + InData(index + 1))) / 100
-    m_GurrentGasTypeData.LambdaMin = ((InData(index + 2) * 256 + InData(index + 3))) / 100
+    m_CurrentGasTypeData.LambdaMax = ((InData(index) * 256 + InData(index + 1))) / 100
+    m_CurrentGasTypeData.LambdaMin = ((InData(index + 2) * 256 + InData(index + 3))) / 100
 
-    m_GurrentGasTypeData.Hcv = ((InData(index + 4) * 256 + InData(index + 5))) / 10000
-    m_GurrentGasTypeData.Ocv = ((InData(index + 6) * 256 + InData(index + 7))) / 10000
-    m_GurrentGasTypeData.HcFactor = ((InData(index + 8) * 256 + InData(index + 9))) / 100
-    m_GurrentGasTypeData.AFR = ((InData(index + 10) * 256 + InData(index + 11))) / 100
+    m_CurrentGasTypeData.Hcv = ((InData(index + 4) * 256 + InData(index + 5))) / 10000
+    m_CurrentGasTypeData.Ocv = ((InData(index + 6) * 256 + InData(index + 7))) / 10000
+    m_CurrentGasTypeData.HcFactor = ((InData(index + 8) * 256 + InData(index + 9))) / 100
+    m_CurrentGasTypeData.AFR = ((InData(index + 10) * 256 + InData(index + 11))) / 100
     ' Payload byte 12 is skipped. HcType is at 13 and Kfactor at 14 and 15.
-    m_GurrentGasTypeData.HcType = InData(index + 13)
-    m_GurrentGasTypeData.Kfactor = ((InData(index + 14) * 256 + InData(index + 15))) / 100
+    m_CurrentGasTypeData.HcType = InData(index + 13)
+    m_CurrentGasTypeData.Kfactor = ((InData(index + 14) * 256 + InData(index + 15))) / 100
 
   End Sub
 
@@ -70,7 +70,7 @@ Public Class MeasuringConfig
   End Function
 
   Public Function GetSettingsData() As GAS_TYPE_DATA
-    Return m_GurrentGasTypeData
+    Return m_CurrentGasTypeData
   End Function
 
 

@@ -130,16 +130,14 @@ Friend Class Message
                         For jj = 0 To 7
 
                             ' Om biten är satt, lägg till ett id i samlingen
-                            If (m_bytStatusBlock(ii) And 1 * (2 ^ jj)) > 0 Then
+                            If (m_bytStatusBlock(ii) And (2 ^ jj)) > 0 Then
                                 ' The flag id is the byte index times 10 plus the bit number, e.g.
                                 ' byte 1 bit 3 gives 13. Its string form is the Collection key.
                                 Dim intId As Integer = ii * 10 + jj
-                                m_colStatusFlags.Add(ii * 10 + jj, CStr(intId))
-                            Else
+                                m_colStatusFlags.Add(intId, CStr(intId))
                             End If
                         Next
                     Next
-                Else
                 End If
 
                 ' Hämta payload
@@ -183,15 +181,13 @@ Friend Class Message
                     For jj = 0 To 7
 
                         ' Om biten är satt, lägg till ett id i samlingen
-                        If (m_bytStatusBlock(ii) And 1 * (2 ^ jj)) > 0 Then
+                        If (m_bytStatusBlock(ii) And (2 ^ jj)) > 0 Then
                             ' Same id scheme as in the escaped branch.
                             Dim intId As Integer = ii * 10 + jj
-                            m_colStatusFlags.Add(ii * 10 + jj, CStr(intId))
-                        Else
+                            m_colStatusFlags.Add(intId, CStr(intId))
                         End If
                     Next
                 Next
-            Else
             End If
 
             ' Hämta nyttodata
@@ -226,7 +222,7 @@ Friend Class Message
         ' Stops before the last input byte, which is taken to be ETX.
         Do While indexOffset < bytIn.Length - 1 - escapeIndexOffset
             ' Ta reda på om nästa byte är ett ESC-tecken
-            If bytIn(indexOffset + escapeIndexOffset) = 27 Then
+            If bytIn(indexOffset + escapeIndexOffset) = Channel.ESC Then
                 escapeIndexOffset += 1
                 bytUnescaped(indexOffset - 1) = bytIn(indexOffset + escapeIndexOffset) Xor &H80
             Else
@@ -379,17 +375,17 @@ Friend Class Message
                     ' Each escape needs one extra output byte, so the array grows by one before
                     ' the two bytes are written.
                     ReDim Preserve bytEscaped(bytEscaped.Length)
-                    bytEscaped(indexOffset + escapeIndexOffset + 1) = 27
+                    bytEscaped(indexOffset + escapeIndexOffset + 1) = Channel.ESC
                     escapeIndexOffset += 1
                     bytEscaped(indexOffset + escapeIndexOffset + 1) = &H82
                 Case ETX
                     ReDim Preserve bytEscaped(bytEscaped.Length)
-                    bytEscaped(indexOffset + escapeIndexOffset + 1) = 27
+                    bytEscaped(indexOffset + escapeIndexOffset + 1) = Channel.ESC
                     escapeIndexOffset += 1
                     bytEscaped(indexOffset + escapeIndexOffset + 1) = &H83
-                Case 27
+                Case Channel.ESC
                     ReDim Preserve bytEscaped(bytEscaped.Length)
-                    bytEscaped(indexOffset + escapeIndexOffset + 1) = 27
+                    bytEscaped(indexOffset + escapeIndexOffset + 1) = Channel.ESC
                     escapeIndexOffset += 1
                     bytEscaped(indexOffset + escapeIndexOffset + 1) = &H9B
                 Case Else
@@ -512,7 +508,7 @@ Friend Class Message
         For i As Integer = 0 To bytes.GetUpperBound(0)
             ' The table index is the running CRC's high byte XOR the next input byte. The left
             ' shift drops the old high byte because crc is a UInt16.
-            crc = CType(crc << 8, UInt16) Xor CRC16_table(((CType(crc >> 8, UInt16)) Xor bytes(i)) And 255)
+            crc = (crc << 8) Xor CRC16_table(((crc >> 8) Xor bytes(i)) And 255)
         Next
         Dim newCRC() As Byte = New Byte(1) {}
         newCRC(0) = CType(crc >> 8, Byte)

@@ -217,7 +217,6 @@ Public Class TempTestData
         Dim RawDataStart As Integer = 11
         ' get status flag block
         m_StatusBlock = New StatusBlock(InData, RawDataStart)
-        Dim Data(24) As Byte
         ' sum offset and receive length
         RawDataStart += InData(RawDataStart) + 1
 
@@ -947,12 +946,11 @@ Public Class O400Setting
     End Sub
 
     Public Function GetSettingsType() As O400SettingType
-        Return CType(m_Type, O400SettingType)
+        Return m_Type
     End Function
 
     Public Function GetSettingsValue() As Object
-        ' CType to Object does no conversion. The stored reference is returned.
-        Return CType(m_Value, Object)
+        Return m_Value
     End Function
 
 End Class
