@@ -180,8 +180,8 @@ Public Class DownloadTests
                    Dim frmForm = Ui.ShownForm()
                    Dim bytLog() As Byte = {&HAA, 1, 2, &H3C, 4, 5, &H4, &HD2, 1, 2,
                                            1, 0, 0, 0, 0, 0, 0, 0, 0, 0}
-                   Ui.CallPrivate(frmForm, "bgwDownloader_ProgressChanged_1", Nothing, New ProgressChangedEventArgs(1, CByte(1)))
-                   Ui.CallPrivate(frmForm, "bgwDownloader_ProgressChanged_1", Nothing, New ProgressChangedEventArgs(2, bytLog))
+                   Ui.CallPrivate(frmForm, "bgwDownloader_ProgressChanged", Nothing, New ProgressChangedEventArgs(1, CByte(1)))
+                   Ui.CallPrivate(frmForm, "bgwDownloader_ProgressChanged", Nothing, New ProgressChangedEventArgs(2, bytLog))
                    Dim strMessages As String = Ui.ControlText(frmForm, "MessageText")
                    Assert.Contains("Entry nr 1", strMessages)
                    Assert.Contains("Failed Byte = 3C", strMessages)

@@ -594,7 +594,6 @@ Public Class Form1
 
 #Region "old code"
 #Disable Warning BC42105 ' Functie verlaat niet alle codepaden
-#Disable Warning BC42105 ' Functie verlaat niet alle codepaden
     ''' <summary>
     ''' Parses the two hex digits at byteNumber, upper or lower case. Example: "1F" gives 31 and
     ''' "a0" gives 160. A non-hex digit returns 0, which cannot be told apart from "00".
@@ -630,7 +629,7 @@ Public Class Form1
     Private Sub SendCodedLine(ByVal line As String)
         Dim pos As Integer
         Dim sendlen As UInteger
-        Dim bytCheckSumOK As Boolean = False
+        Dim bolCheckSumOK As Boolean = False
         Dim bytSendData(999) As Byte
         Dim bytReturnData(0) As Byte
         Dim bytLength As Byte = 0
@@ -644,13 +643,13 @@ Public Class Form1
             pos = pos + 2
         End While
         ' There is no retry limit; the same bytes are written again until the reply byte is 128.
-        While Not bytCheckSumOK
+        While Not bolCheckSumOK
             ftStatus = FT_Write(ftHandle1, bytSendData, sendlen, BytesReceived)
             ftStatus = FT_Read(ftHandle1, bytReturnData, 1, BytesReceived)
             If bytReturnData(0) = 128 Then
-                bytCheckSumOK = True
+                bolCheckSumOK = True
             Else
-                bytCheckSumOK = False
+                bolCheckSumOK = False
             End If
         End While
     End Sub
@@ -666,12 +665,12 @@ Public Class Form1
         Dim sendlen As UInteger
         Dim bytSendACKData(0) As Byte
         Dim bytSendData(999) As Byte
-        Dim bytCheckSumOK As Boolean = False
+        Dim bolCheckSumOK As Boolean = False
         Select Case line(1)
             Case Chr(49) '1 
                 'Not used
             Case Chr(50) '2 
-                While Not bytCheckSumOK
+                While Not bolCheckSumOK
                     bytLength = hex2dec(line, 2)
                     bytSendACKData(0) = bytLength
                     bytSendData(0) = bytLength
@@ -685,9 +684,9 @@ Public Class Form1
                     ftStatus = FT_Write(ftHandle1, bytSendData, sendlen, BytesReceived)
                     ftStatus = FT_Read(ftHandle1, bytSendACKData, 1, BytesReceived)
                     If bytSendACKData(0) = 128 Then
-                        bytCheckSumOK = True
+                        bolCheckSumOK = True
                     Else
-                        bytCheckSumOK = False
+                        bolCheckSumOK = False
                     End If
                 End While
             Case Chr(57) '9 CC Checksum
@@ -697,7 +696,6 @@ Public Class Form1
                 'Not used
         End Select
     End Sub
-#Enable Warning BC42105 ' Functie verlaat niet alle codepaden
 #Enable Warning BC42105 ' Functie verlaat niet alle codepaden
 #End Region
 
@@ -853,25 +851,25 @@ Public Class Form1
         ftHandle1 = 0
 
         Dim encoding As New System.Text.ASCIIEncoding()
-        Dim bytesToSend() As Byte = encoding.GetBytes("ftbootloader")
+        Dim bytDescription() As Byte = encoding.GetBytes("ftbootloader")
         ' The device description to open depends on the firmware name; files ending in
         ' srecord.srec use "gatewaybootloader".
         If strFirmware.EndsWith("srecord.srec") Then
-            bytesToSend = encoding.GetBytes("gatewaybootloader")
+            bytDescription = encoding.GetBytes("gatewaybootloader")
         End If
 
-        ftStatus = FT_OpenEx(bytesToSend, FT_OPEN_BY_DESCRIPTION, ftHandle1)
+        ftStatus = FT_OpenEx(bytDescription, FT_OPEN_BY_DESCRIPTION, ftHandle1)
         If ftStatus <> FT_STATUS.FT_OK Then '	ftStatus contains FT_STATUS value		
             bolBootloadError = True
         Else
             ' Set baudmode for bootloader
-            FT_SetBitMode(ftHandle1, &HCC, 32)
+            FT_SetBitMode(ftHandle1, &HCC, PlusOBDCom.FT_BITMODE_CBUS_BITBANG)
             ' Keep the three bit-mode writes in this order, with 25 ms and then 150 ms between
             ' them. The pauses set how long each mask is held.
             System.Threading.Thread.Sleep(25)
-            FT_SetBitMode(ftHandle1, &HC8, 32)
+            FT_SetBitMode(ftHandle1, &HC8, PlusOBDCom.FT_BITMODE_CBUS_BITBANG)
             System.Threading.Thread.Sleep(150)
-            FT_SetBitMode(ftHandle1, &HC0, 32)
+            FT_SetBitMode(ftHandle1, &HC0, PlusOBDCom.FT_BITMODE_CBUS_BITBANG)
             FT_SetDataCharacteristics(ftHandle1, FT_BITS_8, FT_STOP_BITS_1, FT_PARITY_NONE)
             ' 625000 baud is the default, and firmware ending in gateway.srec uses 115200. Read()
             ' repeats these settings and must stay in step.
@@ -974,22 +972,22 @@ Public Class Form1
         ftHandle1 = 0
 
         Dim encoding As New System.Text.ASCIIEncoding()
-        Dim bytesToSend() As Byte = encoding.GetBytes("ftbootloader")
+        Dim bytDescription() As Byte = encoding.GetBytes("ftbootloader")
         If strFirmware.EndsWith("srecord.srec") Then
-            bytesToSend = encoding.GetBytes("gatewaybootloader")
+            bytDescription = encoding.GetBytes("gatewaybootloader")
         End If
 
-        ftStatus = FT_OpenEx(bytesToSend, FT_OPEN_BY_DESCRIPTION, ftHandle1)
+        ftStatus = FT_OpenEx(bytDescription, FT_OPEN_BY_DESCRIPTION, ftHandle1)
         If ftStatus <> FT_STATUS.FT_OK Then '	ftStatus contains FT_STATUS value		
             Exit Sub
         End If
 
         ' Set baudmode for bootloader
-        FT_SetBitMode(ftHandle1, &HCC, 32)
+        FT_SetBitMode(ftHandle1, &HCC, PlusOBDCom.FT_BITMODE_CBUS_BITBANG)
         System.Threading.Thread.Sleep(25)
-        FT_SetBitMode(ftHandle1, &HC8, 32)
+        FT_SetBitMode(ftHandle1, &HC8, PlusOBDCom.FT_BITMODE_CBUS_BITBANG)
         System.Threading.Thread.Sleep(150)
-        FT_SetBitMode(ftHandle1, &HC0, 32)
+        FT_SetBitMode(ftHandle1, &HC0, PlusOBDCom.FT_BITMODE_CBUS_BITBANG)
         FT_SetDataCharacteristics(ftHandle1, FT_BITS_8, FT_STOP_BITS_1, FT_PARITY_NONE)
         FT_SetBaudRate(ftHandle1, 625000)
         If (strFirmware.EndsWith("gateway.srec") = True) Then
@@ -1303,8 +1301,7 @@ OpenExitSub:
             Application.DoEvents()
             ' The time-out message appears once, when the bar is full but the completed flag is
             ' not yet set.
-            If ((Not (progressBar1.Value = progressBar1.Maximum)) OrElse boltimeout) Then
-            Else
+            If progressBar1.Value = progressBar1.Maximum AndAlso Not boltimeout Then
                 MessageText.AppendText(vbCrLf & "Downloading of firmware timed out")
                 boltimeout = True
             End If
@@ -1320,16 +1317,14 @@ OpenExitSub:
                 messages = m_objComObdp.Monitor()
                 ' messages(3) is the command byte, as in OBDPMessage. 13 is OBDp_GP_M_WRITE_RTC,
                 ' and the 12 below is OBDp_GP_M_READ_RTC.
-                If ((messages(3) <> 13) OrElse (messages(4) <> 0)) Then
-                Else
+                If messages(3) = 13 AndAlso messages(4) = 0 Then
                     MessageText.AppendText(vbCrLf & "Database is empty")
                 End If
                 m_objComObdp.ReadTime()
                 For index As Integer = 0 To 2
                     Dim dtmNow As DateTime
                     messages = m_objComObdp.Monitor
-                    If (messages(3) <> 12) Then
-                    Else
+                    If messages(3) = 12 Then
                         ' Same date layout as the READ_RTC case in HandleIncommingData, shifted by
                         ' the four header bytes: year at 4, month at 5 and day at 7.
                         dtmNow = New Date(messages(4) + 2000, messages(5), messages(7), messages(8), messages(9), messages(10))
@@ -1354,24 +1349,21 @@ OpenExitSub:
         Dim strPicture As String
 
         Try
-            If Not IO.File.Exists(strFirmware) Then
-            Else
+            If IO.File.Exists(strFirmware) Then
                 IO.File.Delete(strFirmware)
             End If
         Catch
         End Try
 
         Try
-            If Not IO.File.Exists(strLanguage) Then
-            Else
+            If IO.File.Exists(strLanguage) Then
                 IO.File.Delete(strLanguage)
             End If
         Catch
         End Try
 
         Try
-            If Not IO.File.Exists(strSettings) Then
-            Else
+            If IO.File.Exists(strSettings) Then
                 IO.File.Delete(strSettings)
             End If
         Catch
@@ -1380,8 +1372,7 @@ OpenExitSub:
         Try
             While (quePicture.Count > 0)
                 strPicture = quePicture.Dequeue
-                If Not IO.File.Exists(strPicture) Then
-                Else
+                If IO.File.Exists(strPicture) Then
                     IO.File.Delete(strPicture)
                 End If
             End While
@@ -1417,7 +1408,6 @@ OpenExitSub:
     ''' m_LanguageSent again.
     ''' </summary>
     Private Sub SendLanguage(ByVal strLang As String)
-        Dim ofdLanguage As OpenFileDialog = New OpenFileDialog
         Dim binReader As System.IO.BinaryReader = Nothing
 
         Try
@@ -1425,8 +1415,6 @@ OpenExitSub:
             Dim downloadFile As New cDownload(strLang, cDownload.DownloadType.Language, &H780000, 1, True)
 
             Dim nooflines As Integer = 0
-            Dim carray(64) As Char
-            Dim barray(64) As Byte
 
             Dim datastream As IO.FileStream = New IO.FileStream(strLang, IO.FileMode.Open)
             binReader = New System.IO.BinaryReader(datastream)
@@ -1470,16 +1458,13 @@ OpenExitSub:
     ''' is sent as 64-byte rows, like the language file.
     ''' </summary>
     Private Sub SendPicture(ByVal strPic As String, ByVal EraseMem As Boolean)
-        Dim ofdPicture As OpenFileDialog = New OpenFileDialog
         Dim binReader As System.IO.BinaryReader = Nothing
 
         Try
-            Dim docXML As System.Xml.Linq.XDocument = Nothing
-            docXML = System.Xml.Linq.XDocument.Load(strPic)
+            Dim docXML As System.Xml.Linq.XDocument = System.Xml.Linq.XDocument.Load(strPic)
 
-            Dim varElement As Object = docXML.Element(XName.Get("FileName"))
-            Dim xelmFilename As XElement = CType(varElement, XElement)
-            Dim strFilename As String = xelmFilename.Element(XName.Get("File")).Value.ToString
+            Dim xelmFilename As XElement = docXML.Element(XName.Get("FileName"))
+            Dim strFilename As String = xelmFilename.Element(XName.Get("File")).Value
             ' StartAddress is parsed as decimal text; a hex form throws and ends in the Catch.
             Dim intStartAddress As Integer = System.Convert.ToInt32(xelmFilename.Element(XName.Get("StartAddress")).Value)
 
@@ -1488,8 +1473,6 @@ OpenExitSub:
 
             Dim downloadFile As New cDownload(strFilename, cDownload.DownloadType.Picture, intStartAddress, 0, EraseMem)
             Dim nooflines As Integer = 0
-            Dim carray(64) As Char
-            Dim barray(64) As Byte
 
             If ((System.IO.File.Exists(strFilename) = False)) Then
                 ' No worker starts, so the picture counts as sent for the caller's wait.
@@ -1603,12 +1586,11 @@ SendPictureExit:
 
             StartMonitor()
 
-            ' readsxml loads the settings into dgvSettings before SendSettings, which sends the
-            ' grid's DataSource.
-            If ((Not (strSettings.EndsWith(".settings"))) OrElse (Me.IsDisposed)) Then
-            Else
+            ' ReadSettingsXml loads the settings into dgvSettings before SendSettings, which sends
+            ' the grid's DataSource.
+            If strSettings.EndsWith(".settings") AndAlso Not Me.IsDisposed Then
                 'Open File
-                If (readsxml(strSettings)) Then
+                If (ReadSettingsXml(strSettings)) Then
                     'Send to device
                     MessageText.AppendText(vbCrLf & "Starting to send language string to device at " & datDownloadStartTime.ToString)
                     m_bolSettingsResponse = False
@@ -1625,8 +1607,7 @@ SendPictureExit:
             End If
 
             ' Only a language file named lngFile.xlanguage is sent.
-            If ((Not (strLanguage.EndsWith("lngFile.xlanguage"))) OrElse (Me.IsDisposed)) Then
-            Else
+            If strLanguage.EndsWith("lngFile.xlanguage") AndAlso Not Me.IsDisposed Then
                 SendLanguage(strLanguage)
                 While ((Not (m_LanguageSent)) AndAlso (Not (Me.IsDisposed)))
                     Application.DoEvents()
@@ -1639,8 +1620,7 @@ SendPictureExit:
             Dim strPicture As String
             While ((quePicture.Count > 0) AndAlso (Not (Me.IsDisposed)))
                 strPicture = quePicture.Dequeue
-                If Not strPicture.EndsWith(".xpicture") Then
-                Else
+                If strPicture.EndsWith(".xpicture") Then
                     SendPicture(strPicture, bolEraseMem)
                     bolEraseMem = False
                     ' Released by bkgBinary_RunWorkerCompleted, which sets both wait flags.
@@ -1703,7 +1683,7 @@ SendPictureExit:
                 Read()
         End Select
 
-        e.Result = CType(e.Argument, Integer)
+        e.Result = e.Argument
 
     End Sub
 
@@ -1728,7 +1708,7 @@ SendPictureExit:
     ''' 3 an error text (also sets bolBootloadError), and any other code one step. Exceptions, such
     ''' as Value passing Maximum, are swallowed.
     ''' </summary>
-    Private Sub bgwDownloader_ProgressChanged_1(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles bgwDownloader.ProgressChanged
+    Private Sub bgwDownloader_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles bgwDownloader.ProgressChanged
         Dim i As Integer
 
         ' A buffer of its own: the worker reads its replies into the RxBuffer field meanwhile.
@@ -1839,7 +1819,7 @@ SendPictureExit:
         m_mut.ReleaseMutex()
     End Sub
 
-    Private Function readXML(ByVal strPath As String) As Boolean
+    Private Function ReadTextsXml(ByVal strPath As String) As Boolean
 
         Dim dsDataIn As New DataSet
         Dim clsDecrypt As CryptoXML.XMLEncryptor = New CryptoXML.XMLEncryptor("<TEXT_KEY_NAME>", "<TEXT_PASSWORD>")
@@ -1862,14 +1842,14 @@ SendPictureExit:
     ''' Decrypts the settings into dgvSettings. It returns False when ReadEncryptedXML gives
     ''' Nothing, and the grid then stays empty.
     ''' </summary>
-    Private Function readsxml(ByVal file As String) As Boolean
+    Private Function ReadSettingsXml(ByVal file As String) As Boolean
         Dim clsDecrypt As CryptoXML.XMLEncryptor = New CryptoXML.XMLEncryptor("<SETTINGS_KEY_NAME>", "<SETTINGS_PASSWORD>")
         Dim dsDataIn As New DataSet
 
         dgvSettings.DataSource = Nothing
         dsDataIn = clsDecrypt.ReadEncryptedXML(strSettings)
         If (dsDataIn Is Nothing) Then
-            readsxml = False
+            ReadSettingsXml = False
             Exit Function
         End If
 
@@ -1891,7 +1871,7 @@ SendPictureExit:
             End If
             txtFileName.Text = opfFile.FileName
             txtCustLanguage.Text = txtFileName.Text
-            readXML(txtFileName.Text)
+            ReadTextsXml(txtFileName.Text)
 
         Catch
         Finally
@@ -1948,14 +1928,12 @@ SendPictureExit:
     Private Shared Function StrToByteArray(ByVal str As String) As Byte()
         Dim encoding As System.Text.Encoding
         encoding = System.Text.Encoding.GetEncoding(1252)  'Windows Western
-        Dim arrByte As Byte() = encoding.GetBytes(str)
-        Return arrByte
+        Return encoding.GetBytes(str)
     End Function
     Private Shared Function ByteArrayToStr(ByVal bty As Byte()) As String
         Dim encoding As System.Text.Encoding
         encoding = System.Text.Encoding.GetEncoding(1252)
-        Dim str As String = encoding.GetString(bty)
-        Return str
+        Return encoding.GetString(bty)
     End Function
 
     Private Sub cmdSettingsBrowse_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdSettingsBrowse.Click
@@ -2099,11 +2077,9 @@ SendPictureExit:
     ''' Returns 0 when reading the unlock code fails.
     ''' </summary>
     Private Function GetKey() As Int64
-        Dim bytRes As Int64 = 0
         Try
             InitiateCommunication()
-            bytRes = m_objComObdp.GetUnlockCode()
-            GetKey = bytRes
+            GetKey = m_objComObdp.GetUnlockCode()
         Catch
             Return Nothing
         End Try
@@ -2114,19 +2090,16 @@ SendPictureExit:
     Private Function GetSerial() As Int64
         Dim bytRes As Byte()
         Dim lngSerial As Int64 = 0
-        Dim hstDeviceInfo As Hashtable = New Hashtable
-        Dim tmp As Byte()
 
         Try
             InitiateCommunication()
             bytRes = m_objComObdp.GetSerial
-            tmp = bytRes
             ' The serial number is bytes 18 to 21 of the reply, high byte first: 00 01 E2 40 gives
             ' 123456. Any failure, including a short reply, returns 0.
-            lngSerial = tmp(18) * 16777216L
-            lngSerial += tmp(19) * 65536L
-            lngSerial += tmp(20) * 256L
-            lngSerial += tmp(21)
+            lngSerial = bytRes(18) * 16777216L
+            lngSerial += bytRes(19) * 65536L
+            lngSerial += bytRes(20) * 256L
+            lngSerial += bytRes(21)
             GetSerial = lngSerial
         Catch
             Return Nothing
@@ -2211,7 +2184,7 @@ SendPictureExit:
     Private Sub CheckForUpdates()
         Try
             Dim strCmd As String = Application.StartupPath + "\Updater.exe"
-            Dim res As Process = Diagnostics.Process.Start(strCmd, "CheckForUpdates")
+            Diagnostics.Process.Start(strCmd, "CheckForUpdates")
         Catch ex As Exception
             Console.WriteLine(ex.Message)
         End Try
