@@ -26,9 +26,9 @@ Public Class AccResultData
     index += (InData(11) + 1)
     Array.Copy(InData, index, m_AccResultArray, 0, 6)
 
-    m_AccResultData.Opacity = CDbl((InData(index) * 256 + InData(index + 1))) / 10
+    m_AccResultData.Opacity = (InData(index) * 256 + InData(index + 1)) / 10
     ' k value is scaled by 100: 00 96 gives 150, so 1.50. RPM is unscaled.
-    m_AccResultData.kValue = CDbl((InData(index + 2) * 256 + InData(index + 3))) / 100
+    m_AccResultData.kValue = (InData(index + 2) * 256 + InData(index + 3)) / 100
     m_AccResultData.RPM = (InData(index + 4) * 256 + InData(index + 5))
   End Sub
 

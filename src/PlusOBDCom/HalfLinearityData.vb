@@ -29,8 +29,8 @@ Public Class HalfLinearityData
     ' Requires 6 payload bytes after the status block, or Array.Copy throws.
     Array.Copy(InData, index, m_HalfLinearityArray, 0, 6)
 
-    m_HalfLinearityData.Intensity = CDbl((InData(index) * 256 + InData(index + 1))) / 10
-    m_HalfLinearityData.RefIntensity = CDbl((InData(index + 2) * 256 + InData(index + 3))) / 10
+    m_HalfLinearityData.Intensity = (InData(index) * 256 + InData(index + 1)) / 10
+    m_HalfLinearityData.RefIntensity = (InData(index + 2) * 256 + InData(index + 3)) / 10
     ' CType does not check the byte, so a code outside O400EnumResponse is kept as an undefined
     ' value.
     m_HalfLinearityData.Result = CType(InData(index + 4), O400EnumResponse)

@@ -1549,8 +1549,7 @@ Public Class PlusOBDCom
             bytMessage(Position) = GetSourceType() : Position += 1
             Position += AddSourceAddress(bytMessage, Position)
             bytMessage(Position) = GetCommand(Message.OPUS_COMMANDS.SET_SETUP_PARAM_COMMAND) : Position += 1
-            ' Position is 11 at this point, so this writes the sub-command at Position.
-            bytMessage(11) = GetCommand(Message.OPUS_COMMANDS.GET_LEAK_TEST_RESULT_COMMAND) : Position += 1
+            bytMessage(Position) = GetCommand(Message.OPUS_COMMANDS.GET_LEAK_TEST_RESULT_COMMAND) : Position += 1
             'Language
             Position = AddByte(bytMessage, Position, (hshStringData(STR_LANGUAGE) >> 8) And 255)
             Position = AddByte(bytMessage, Position, hshStringData(STR_LANGUAGE) And 255)

@@ -32,7 +32,7 @@ Public Class SmokeData
     Array.Copy(InData, index, m_SmokeArray, 0, 12)
 
     ' Words are big-endian and scaled by 10: bytes 01 2C give 300, so 30.0.
-    m_SmokeData.Opacity = CDbl((InData(index) * 256 + InData(index + 1))) / 10
+    m_SmokeData.Opacity = (InData(index) * 256 + InData(index + 1)) / 10
     m_SmokeData.kValue = (InData(index + 2) * 256 + InData(index + 3)) / 100
     m_SmokeData.RPM = (InData(index + 4) * 256 + InData(index + 5))
     ' Oil temperature is a signed word: FF F6 gives 65526, stored as -10.
