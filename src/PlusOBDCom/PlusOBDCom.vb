@@ -636,7 +636,7 @@ Public Class PlusOBDCom
 
         Dim bytMessage(400) As Byte
         Dim Position As Integer = 0
-        Dim BitCount As Integer = 0
+        Dim SequenceOffset As Integer = 0
         Dim ColumnCounter As Byte = 0
         Dim objSent As Message
         Dim objReceived As Message
@@ -753,15 +753,15 @@ Public Class PlusOBDCom
                         ' Byte and raises OverflowException.
                         Dim AllValues() As String = CStr((ROW.Item(STR_VALUE))).Split(CChar("|"))
                         Position = AddByte(bytMessage, Position, O400SettingType.S_ACTIVE_GASES)
-                        Dim iGAs As Integer = 1
-                        Dim GASB As Byte = 0
+                        Dim GasBit As Integer = 1
+                        Dim ActiveGases As Byte = 0
                         For Each G As String In AllValues
                             If CInt(G) <> 0 Then
-                                GASB += iGAs
+                                ActiveGases += GasBit
                             End If
-                            iGAs = iGAs * 2
+                            GasBit = GasBit * 2
                         Next
-                        Position = AddByte(bytMessage, Position, GASB)
+                        Position = AddByte(bytMessage, Position, ActiveGases)
 
                     Case O400SettingType.S_STD_GAS, O400SettingType.S_LPG_GAS, O400SettingType.S_CNG_GAS
                         Dim AllValues() As String = CStr((ROW.Item(STR_VALUE))).Split(CChar("|"))
@@ -777,39 +777,39 @@ Public Class PlusOBDCom
                         ' hundredths, all 16 bits big-endian. Field 4 is a single byte. For
                         ' example, 0.5 in field 0 gives 5000, sent as &H13 &H88. Fields past the
                         ' sixth add nothing, and fewer fields make the record shorter.
-                        For Each Myval As String In AllValues
+                        For Each Field As String In AllValues
 
                             Select Case CounterOfGas
                                 Case 0
-                                    Dim dMyval1 As Decimal = CDec(Myval)
-                                    Dim iMyVal1 As Integer = Convert.ToInt32(dMyval1 * 10000)
-                                    Position = AddByte(bytMessage, Position, (iMyVal1 >> 8) And 255)
-                                    Position = AddByte(bytMessage, Position, iMyVal1 And 255)
+                                    Dim FieldValue As Decimal = CDec(Field)
+                                    Dim ScaledValue As Integer = Convert.ToInt32(FieldValue * 10000)
+                                    Position = AddByte(bytMessage, Position, (ScaledValue >> 8) And 255)
+                                    Position = AddByte(bytMessage, Position, ScaledValue And 255)
 
                                 Case 1 'eo_p
-                                    Dim dMyval1 As Decimal = CDec(Myval)
-                                    Dim iMyVal1 As Integer = Convert.ToInt32(dMyval1 * 10000)
-                                    Position = AddByte(bytMessage, Position, (iMyVal1 >> 8) And 255)
-                                    Position = AddByte(bytMessage, Position, iMyVal1 And 255)
+                                    Dim FieldValue As Decimal = CDec(Field)
+                                    Dim ScaledValue As Integer = Convert.ToInt32(FieldValue * 10000)
+                                    Position = AddByte(bytMessage, Position, (ScaledValue >> 8) And 255)
+                                    Position = AddByte(bytMessage, Position, ScaledValue And 255)
 
                                 Case 2 'lambda_as_afr
-                                    Dim dMyval1 As Decimal = CDec(Myval)
-                                    Dim iMyVal1 As Integer = Convert.ToInt32(dMyval1 * 100)
-                                    Position = AddByte(bytMessage, Position, (iMyVal1 >> 8) And 255)
-                                    Position = AddByte(bytMessage, Position, iMyVal1 And 255)
+                                    Dim FieldValue As Decimal = CDec(Field)
+                                    Dim ScaledValue As Integer = Convert.ToInt32(FieldValue * 100)
+                                    Position = AddByte(bytMessage, Position, (ScaledValue >> 8) And 255)
+                                    Position = AddByte(bytMessage, Position, ScaledValue And 255)
 
                                 Case 3
-                                    Dim dMyval1 As Decimal = CDec(Myval)
-                                    Dim iMyVal1 As Integer = Convert.ToInt32(dMyval1 * 100)
-                                    Position = AddByte(bytMessage, Position, (iMyVal1 >> 8) And 255)
-                                    Position = AddByte(bytMessage, Position, iMyVal1 And 255)
+                                    Dim FieldValue As Decimal = CDec(Field)
+                                    Dim ScaledValue As Integer = Convert.ToInt32(FieldValue * 100)
+                                    Position = AddByte(bytMessage, Position, (ScaledValue >> 8) And 255)
+                                    Position = AddByte(bytMessage, Position, ScaledValue And 255)
                                 Case 4 'HX_conc_per_cent
-                                    Position = AddByte(bytMessage, Position, CByte(Myval))
+                                    Position = AddByte(bytMessage, Position, CByte(Field))
                                 Case 5 'lambda_per_cent
-                                    Dim dMyval1 As Decimal = CDec(Myval)
-                                    Dim iMyVal1 As Integer = Convert.ToInt32(dMyval1 * 100)
-                                    Position = AddByte(bytMessage, Position, (iMyVal1 >> 8) And 255)
-                                    Position = AddByte(bytMessage, Position, iMyVal1 And 255)
+                                    Dim FieldValue As Decimal = CDec(Field)
+                                    Dim ScaledValue As Integer = Convert.ToInt32(FieldValue * 100)
+                                    Position = AddByte(bytMessage, Position, (ScaledValue >> 8) And 255)
+                                    Position = AddByte(bytMessage, Position, ScaledValue And 255)
                             End Select
 
                             CounterOfGas += 1
@@ -870,8 +870,8 @@ Public Class PlusOBDCom
 
                         Position = AddByte(bytMessage, Position, ColumnCounter)
 
-                        Position = AddByte(bytMessage, Position, BitCount >> 8 And 255)
-                        Position = AddByte(bytMessage, Position, BitCount And 255)
+                        Position = AddByte(bytMessage, Position, SequenceOffset >> 8 And 255)
+                        Position = AddByte(bytMessage, Position, SequenceOffset And 255)
 
                         Dim CopiedBytes As Integer = 0
                         Dim bytTextBuffer As Byte() = StrToByteArray(CStr(ROW.Item(STR_VALUE)))
@@ -887,7 +887,7 @@ Public Class PlusOBDCom
 
                         Position = AddByte(bytMessage, Position, &H0)
                         ' The offset advances by the sent text length plus the terminator.
-                        BitCount += bytTextBuffer.Length + 1
+                        SequenceOffset += bytTextBuffer.Length + 1
                         ColumnCounter += 1
 
                     Case O400SettingType.S_VACUUM_LEVEL
